@@ -1,0 +1,126 @@
+using SimpleCoverSheetShared.Log;
+using System.Drawing;
+using System.Threading.Tasks;
+using System.Windows.Forms;
+
+namespace SimpleCoverSheet.UserMode
+{
+    /// <summary>
+    /// Exports the binder's sheets to the PDF file at output, one page per sheet.
+    /// </summary>
+    public class CPrintPDF
+    {
+        private CUserModeBinder binder;
+        private string output;
+
+        public CPrintPDF(CUserModeBinder binder,string PdfOutput)
+        {
+            this.binder = binder;
+            this.output = PdfOutput;
+        }
+
+     
+
+        private void SavePDFPages()
+        {
+            try
+            {
+                SavingInBackground = true;
+
+                using (PdfSharp.Pdf.PdfDocument document = new PdfSharp.Pdf.PdfDocument())
+                {
+                    document.Info.Title = SimpleCoverSheetShared.COEMLocalizer.ApplicationName + " Barcode Sheet";
+
+                    // TotalMax stays 0 in the free edition, so the loop adds no pages there.
+                    int TotalMax = 0;
+
+                    if( ! License.IsFreeware)
+                    {
+                        TotalMax = binder.Count;
+                    }
+
+
+                    for (int i = 0; i < TotalMax; i++)
+                    {
+                        binder.Position = i;
+                                         
+					    try {
+						    // Forces a synchronous repaint after the position change, so
+						    // DrawToBitmap captures the current sheet.
+						    binder.Panel.Invalidate();
+						    binder.Panel.Refresh();
+						    Rectangle sheetBounds = new Rectangle(0, 0, binder.CoverSheet.Width, binder.CoverSheet.Height);
+						    using (Bitmap image = new Bitmap(sheetBounds.Width, sheetBounds.Height))
+						    {
+							    binder.CoverSheet.DrawToBitmap(image, sheetBounds);
+							    using (PdfSharp.Drawing.XGraphics xgraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(document.AddPage()))
+							    {
+								    using (PdfSharp.Drawing.XImage ximage = PdfSharp.Drawing.XImage.FromGdiPlusImage(image))
+								    {
+									    // Converts pixels to points at 72 per inch. An
+									    // 816-pixel-wide bitmap at 96 dpi becomes 612 points,
+									    // which is 8.5 inches.
+									    double widthInPoints = ((double)ximage.PixelWidth) * 72 / image.HorizontalResolution;
+									    double heightInPoints = ((double)ximage.PixelHeight) * 72 / image.VerticalResolution;
+									    // Turns off smoothing when the image is scaled, which
+									    // keeps pixel edges sharp.
+									    ximage.Interpolate = false;
+
+									    xgraphics.DrawImage(ximage, 0, 0, widthInPoints, heightInPoints);
+								    }
+							    }
+						    }
+					    }
+					    catch { }
+                    }
+                    // Without a GUI, the file is saved on this thread. Otherwise it is saved on a
+                    // task and then opened with its associated application.
+                    if (SimpleCoverSheetShared.CommandLine.Instance.HideGUI)
+                    {
+                        //Caller won't get confused as the process immediately exits. We avoid the
+                        //thread pool and process start to speed things up.
+                        document.Save(this.output);
+                    }
+                    else
+                    {
+                        System.Threading.Tasks.Task.Factory.StartNew(() => { 
+                            document.Save(this.output);
+                        })
+                        .ContinueWith(_ => System.Diagnostics.Process.Start(this.output));
+                    }
+                }
+            }
+            catch
+            {
+                
+            }
+            finally                
+            {
+                SavingInBackground = false;                
+                // The binder reference is dropped here, so a later Print on this instance has no
+                // binder.
+                binder = null;
+            }
+        }
+
+        /// <summary>
+        /// True while SavePDFPages runs, and Print refuses a new job while it is set.
+        /// </summary>
+        bool SavingInBackground = false;
+        public bool Print()
+        {
+            if (SavingInBackground)
+            {
+                MessageBox.Show("Please wait for the previous job to complete.");
+                return false;
+            }
+            else
+            {
+                SavePDFPages();
+
+                return true;
+            }
+
+        }
+    }
+}
