@@ -20,7 +20,7 @@ namespace Simple.FileEditor
         public bool CancelCurrentOp = false;
         public ConvertOption ColorConvert = ConvertOption.Auto;
 
-        public abstract void New();
+        public virtual void New() { }
 
         public abstract int GetPageCount(String SourceFile);
 
@@ -271,7 +271,9 @@ namespace Simple.FileEditor
             Auto = 0,
             BlackAndWhite = 1,
             Color = 2,
-            Grayscale = 3
+            Grayscale = 3,
+            NoConversion = Auto,
+            BW = BlackAndWhite
         }
         public enum CompressionType
         {
@@ -279,6 +281,11 @@ namespace Simple.FileEditor
             Group4 = 1,
             LZW = 2,
             JPEG = 3,
+            Flate = 4,
+            G4 = Group4,
+            JBIG2Compression = Group4,
+            Zip = LZW,
+            Jpeg = JPEG,
         }
         public String StatusMessage = String.Empty;
         public int ProgressMax = 100;

@@ -182,7 +182,7 @@ namespace Simple.FileEditor.Server
                             
                         }
                     }
-                    return stream.GetBuffer(); // return byte array
+                    return stream.ToArray(); // return byte array
                 }
             }
             catch (System.Exception)

@@ -102,8 +102,8 @@ namespace Simple.FileEditor.Server
                     src = Tiff.Open(SourceFile, "r");
                     dst = Tiff.Open(DestFile, "w");
 
-                    // select the page number
-                    src.SetDirectory((short)(PageNumber -1));
+                    // select the page number; a page the file does not have fails the job
+                    if (!src.SetDirectory((short)(PageNumber -1))) { throw new Exception("Page " + PageNumber + " not found in " + SourceFile); }
                     
                     // if we need to convert the file (best to do it before getting image specs)
                     if (ConvertPages)
@@ -286,9 +286,8 @@ namespace Simple.FileEditor.Server
                 {
                     if (Simple.FileFunctions.FileTypes.IsInType(DestFile, "tif"))
                     {
-                        // The page number is 1-based, as SaveTiffPage expects.
-                        SaveTiffPage(SourceFile, DestFile, PageNumber);
-                        return true;
+                        // The page number is 1-based, as SaveTiffPage expects; 0 (not given) means page 1.
+                        return SaveTiffPage(SourceFile, DestFile, PageNumber < 1 ? 1 : PageNumber);
                     }
                 }
 
