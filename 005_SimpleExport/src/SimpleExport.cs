@@ -137,11 +137,11 @@ namespace Simple.Export
 
         public void New()
         {
-            New();
         }
 
         public void RunJob()
         {
+            _isGroupIncreased = false;
             ReplacePath();
             ProcessDelimiter();
 
@@ -216,6 +216,7 @@ namespace Simple.Export
             if (_tableIndex.Rows.Count == 0)
             {
                 WriteProcessingLog("Image Folders Are Empty. Job Cancelled.", "");
+                return;
             }
 
             try
@@ -325,14 +326,16 @@ namespace Simple.Export
         private bool LoadImages()
         {
             bool bResult = false;
+            bool skipHeaderRow = this.mSkipHeaderRow;
             _indexLine = 0;
+            _imageRow = 0;
 
             // overwrite existing IMAGES table
             if (_dataSet.Tables.Contains(_tableImages.TableName))
             {
                 _dataSet.Tables.Remove(_tableImages.TableName);
                 _tableImages.Dispose();
-                _tableImages = new DataTable();
+                _tableImages = new DataTable("Images");
             }
 
             _streamReader = new StreamReader(_indexFile);
@@ -347,9 +350,9 @@ namespace Simple.Export
                 {
                     string strIndexline = String.Empty;
 
-                    if (this.mSkipHeaderRow)
+                    if (skipHeaderRow)
                     {
-                        this.mSkipHeaderRow = false;
+                        skipHeaderRow = false;
                         _streamReader.ReadLine();
                         continue;
                     }
@@ -580,7 +583,7 @@ namespace Simple.Export
                 {
                     _dataSet.Tables.Remove(_tableIndex.TableName);
                     _tableIndex.Dispose();
-                    _tableIndex = new DataTable();
+                    _tableIndex = new DataTable("Index");
                 }
 
                 _streamReader = new StreamReader(_indexFile);
@@ -642,7 +645,7 @@ namespace Simple.Export
                 {
                     _dataSet.Tables.Remove(_tableFields.TableName);
                     _tableFields.Dispose();
-                    _tableFields = new DataTable();
+                    _tableFields = new DataTable("Fields");
                 }
 
                 _tableFields.Columns.Add("Name");
@@ -763,7 +766,7 @@ namespace Simple.Export
                 {
                     _dataSet.Tables.Remove(_tableSettings.TableName);
                     _tableSettings.Dispose();
-                    _tableSettings = new DataTable();
+                    _tableSettings = new DataTable("Settings");
                 }
 
                 _tableSettings.Columns.Add("ImageFolder");
@@ -818,7 +821,7 @@ namespace Simple.Export
                 {
                     _dataSet.Tables.Remove(_tableVariables.TableName);
                     _tableVariables.Dispose();
-                    _tableVariables = new DataTable();
+                    _tableVariables = new DataTable("Variables");
                 }
 
                 for (int i = 0; i <= TableVariables.Rows.Count - 1; i++)
@@ -1209,6 +1212,7 @@ namespace Simple.Export
         public bool ValidateIndexFile(string IndexFilePath)
         {
             bool bResult = false;
+            ProcessDelimiter();
             if (File.Exists(IndexFilePath))
             {
                 try
@@ -1275,20 +1279,13 @@ namespace Simple.Export
         {
             try
             {
-                XmlTextWriter writer = new XmlTextWriter(_tempFile, Encoding.Default);
                 WriteProcessingLog("Transforming File", "");
                 XslCompiledTransform xsl = new XslCompiledTransform();
                 XPathDocument doc = new XPathDocument(new System.IO.StringReader(DataSetIn.GetXml()));
                 XsltSettings xsltSettings = new XsltSettings(true, true);
 
-                writer.Formatting = Formatting.Indented;
-
-                if (Path.GetExtension(outputFile) == ".xml")
-                {
-                    writer.WriteProcessingInstruction("xml", "version='1.0' encoding='UTF-8'");
-                }
-
                 xsl.Load(_xsltFile, xsltSettings, new XmlUrlResolver());
+                XmlWriter writer = XmlWriter.Create(_tempFile, xsl.OutputSettings);
                 xsl.Transform(doc, null, writer);
                 writer.Flush();
                 writer.Close();
@@ -1463,8 +1460,8 @@ namespace Simple.Export
                         if (strColumnType == "Variable" || strColumnType == "Variables")
                         {
                             tableVariables.Rows.Add();
-                            tableVariables.Rows[i]["Name"] = strColumnName;
-                            tableVariables.Rows[i]["Value"] = strColumnValue;
+                            tableVariables.Rows[tableVariables.Rows.Count - 1]["Name"] = strColumnName;
+                            tableVariables.Rows[tableVariables.Rows.Count - 1]["Value"] = strColumnValue;
                         }
                         if (strColumnType == "Settings" || strColumnType == "Setting")
                         {
@@ -1726,7 +1723,7 @@ namespace Simple.Export
                     DataTable tableIndex = myDataSet.Tables["Index"].Copy();
                     DataTable tableImages = myDataSet.Tables["Images"].Copy();
 
-                    for (int p = 0; p <= myDataSet.Tables["Index"].Rows.Count - 1; p++)
+                    for (int p = 0; p <= tableIndex.Rows.Count - 1; p++)
                     {
                         myDataSet.Tables["Index"].Rows.Clear();
                         myDataSet.Tables["Index"].AcceptChanges();
@@ -1742,6 +1739,7 @@ namespace Simple.Export
                         string strTarget = Path.ChangeExtension(tableImages.Rows[p][1].ToString(), strExt);
 
                         outputFile = Path.GetDirectoryName(strOutputFile) + strTarget;
+                        Directory.CreateDirectory(Path.GetDirectoryName(outputFile));
                         FileTransform(myDataSet, outputFile);
                     }
                 }
@@ -1766,7 +1764,7 @@ namespace Simple.Export
 
             try
             {
-                string root = Path.GetFullPath(baseFolder).TrimEnd('\\', '/') + "\\";
+                string root = Path.GetFullPath(baseFolder).TrimEnd('\\', '/') + Path.DirectorySeparatorChar;
                 string target = Path.GetFullPath(fullPath);
                 return target.StartsWith(root, StringComparison.OrdinalIgnoreCase);
             }
@@ -1978,6 +1976,8 @@ namespace Simple.Export
         public bool ValidateFileds()
         {
             bool bResult = true;
+            ReplacePath();
+            ProcessOutputFile();
 
             _arrayFieldNames = new List<string>(FieldNames.Split('|'));
             _arrayFieldTypes = new List<string>(FieldTypes.Split('|'));
