@@ -13,7 +13,7 @@ using System.Drawing;
 using System.Runtime.InteropServices;
 using Simple.FileFunctions;
 using System.Reflection;
-using static Simple.FileEditor.Client.FileBase;
+using static Simple.FileEditor.FileBase;
 
 namespace Simple.FileEditor.Client
 {
@@ -374,6 +374,8 @@ namespace Simple.FileEditor.Client
 					// DestFile is listed first so the source pages end up after the existing
 					// pages.
 					arySource = new string[] { DestFile, SourceFile };
+					if (!FileTypes.IsMultiPage(source))
+						throw new Exception("Cannot append pages to single page file " + DestFile);
 					if (source == FileTypes.DocFileTypes.tif)
 						TiffDocument.Combine(tempName, arySource);
 					else if ((source == FileTypes.DocFileTypes.pdf) || (dest == FileTypes.DocFileTypes.pdfa))
@@ -663,9 +665,7 @@ namespace Simple.FileEditor.Client
 					// All frames of the source are read, then re-encoded with the shared TIFF
 					// encoder and its compression handler.
 					var imgColl = new ImageCollection(fs);
-					// OpenOrCreate does not truncate, so a longer existing DestFile can keep
-					// trailing bytes past the new data.
-					using (var afs = new AtalaFileStream(DestFile, FileMode.OpenOrCreate, FileAccess.Write))
+					using (var afs = new AtalaFileStream(DestFile, FileMode.Create, FileAccess.Write))
 					{
 						_encTIFF.Save(afs, imgColl);
 					}
@@ -706,11 +706,14 @@ namespace Simple.FileEditor.Client
 					ary[0] = file;
 					if (!FileTypes.IsInType(file, FileType))
 					{
-						// ExportSelectedFiles already removes the original. File.Delete does not
-						// throw for a missing file, so the next line is harmless either way.
-						ExportSelectedFiles(ary, tmp, true, true);
+						// A single-page type is exported straight beside the original as numbered
+						// pages (name-0001.jpg, ...); a multipage type goes through tmp.
+						string target = FileTypes.IsMultiPage(tmp) ? tmp : FileTypes.SetType(file, FileType);
+						if (!ExportSelectedFiles(ary, target, true, true))
+							return false;
 						File.Delete(file);
-						File.Move(tmp, FileTypes.SetType(file, FileType));
+						if (target == tmp)
+							File.Move(tmp, FileTypes.SetType(file, FileType));
 					}
 				}
 
@@ -1126,7 +1129,7 @@ namespace Simple.FileEditor.Client
 			{
 				using (FileStream fs = new FileStream(SourceFile, FileMode.Open, FileAccess.Read))
 				{
-					using( var fStream = new FileStream(DestFile, FileMode.OpenOrCreate, FileAccess.Write))
+					using( var fStream = new FileStream(DestFile, FileMode.Create, FileAccess.Write))
 					{
 						// PageNumber is one-based here.
 						using (AtalaImage ai = new AtalaImage(fs, PageNumber - 1))
