@@ -18,13 +18,12 @@ Public Class ExifCom
         'Found in documentation
         Unknown = -1
         ''' <summary>
-        ''' Values are EXIF/TIFF tag IDs. XPKeyword and ExifUserComment share &amp;H9286, so
-        ''' converting that value back to a name returns only one of them.
+        ''' Values are EXIF/TIFF tag IDs.
         ''' </summary>
         XPTitle = &H9C9B
         XPComments = &H9C9C
         XPAuthor = &H9C9D
-        XPKeyword = &H9286
+        XPKeyword = &H9C9E
         XPSubject = &H9C9F
         GpsLatitudeRef = &H1
         GpsLongitudeRef = &H3
@@ -562,12 +561,12 @@ Public Class ExifCom
     '' -- Original Image Compression Type \\\
     Public ReadOnly Property Compression() As Integer
         Get
-            ' Tag 259 is &H103, TagName.Compression, and only Value(0) is read. If the tag is
+            ' Tag 259 is &H103, TagName.Compression, a 16-bit value. If the tag is
             ' absent, the cached iCompression (0 at start) is returned.
             For i As Integer = 0 To _Image.PropertyIdList.Length - 1
                 If _Image.PropertyIdList(i) = 259 Then
                     myCompressionProperty = _Image.PropertyItems(i)
-                    iCompression = Convert.ToInt16(myCompressionProperty.Value(0))
+                    iCompression = BitConverter.ToUInt16(myCompressionProperty.Value, 0)
                 End If
             Next
             Return iCompression
@@ -751,9 +750,8 @@ Public Class ExifCom
             '' -- copy image to temp directory make additions \\
             System.IO.File.Copy(ImagePath, _TempFile, True)
             _Image = CType(Image.FromFile(ImagePath), Bitmap)
-            ' This tags every loaded image in memory, and it reaches disk only on save. If the
-            ' image has no property items, this set throws and GetImage returns False even though
-            ' _Image was assigned.
+            If _Image.RawFormat.Equals(ImageFormat.Tiff) Then ReadTags(ImagePath)
+            ' This tags every loaded image in memory, and it reaches disk only on save.
             SoftwareUsed = "SimpleIndex"
             Return True
         Catch ex As Exception
@@ -773,7 +771,7 @@ Public Class ExifCom
         Dim yReso As Single = _Image.VerticalResolution
         Dim xReso As Single = _Image.HorizontalResolution
         ' TIFF compression tag values map to GDI+ EncoderValue numbers: 3 and 4 to
-        ' CompressionCCITT3 and CCITT4, 5 to CompressionLZW (2), 6 to CompressionRle (5), and 0,
+        ' CompressionCCITT3 and CCITT4, 5 to CompressionLZW (2), 32773 to CompressionRle (5), and 0,
         ' 1, 2, 7, 8 to CompressionNone (6).
         Select Case GetCompression()
             Case 3, 4  'GroupFax Compression
@@ -825,9 +823,7 @@ Public Class ExifCom
                 End If
                 ' The 1bpp bitmap starts without metadata, so the original items, including any
                 ' tag 259, are copied before saving.
-                For i As Integer = 0 To _ImageProperties.Length - 1
-                    bm.SetPropertyItem(_ImageProperties(i))
-                Next
+                Dim myTagsLeft As Boolean = Not CopyProperties(bm)
                 ' Image.FromFile keeps the source file locked until the bitmap is disposed, so
                 ' _Image is released before saving, which lets NewFileName be the loaded path.
                 ' Properties and resolution are read from it beforehand because it cannot be used
@@ -836,55 +832,69 @@ Public Class ExifCom
                 myEncoderParameters.Param(1) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.MultiFrame))
                 ' The DPI read before disposal is applied so the saved file keeps the source
                 ' resolution.
-                bm.SetResolution(xReso, yReso)
-                bm.Save(NewFileName, myImageCodecInfo, myEncoderParameters)
-                'Save TIFF---------------------------------------------------------------------------------------
-                Dim myMultiFrameParameters As New Imaging.EncoderParameters(1)
-                myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.FrameDimensionPage))
-                Dim myBitmap As New Bitmap(_TempFile)
-                ' Page 0 is the edited image already written by Save. Pages 1 and up come from the
-                ' temp copy made at load, so they keep their original pixels and metadata. A
-                ' single-page file skips this loop.
-                For x As Integer = 1 To myBitmap.GetFrameCount(Imaging.FrameDimension.Page) - 1
-                    myBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, x)
-                    bm.SaveAdd(myBitmap, myMultiFrameParameters)
-                Next x
-                ' The Flush flag closes the multi-frame file; without it the output is left open
-                ' and incomplete.
-                myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
-                bm.SaveAdd(myMultiFrameParameters)
-                myBitmap.Dispose()
+                If xReso > 0 AndAlso yReso > 0 Then bm.SetResolution(xReso, yReso)
+                Dim myFaxSaved As Boolean = False
+                Try
+                    bm.Save(NewFileName, myImageCodecInfo, myEncoderParameters)
+                Catch ex As NotImplementedException
+                    ' libgdiplus has no CCITT encoder, so LibTiff.NET writes every page instead.
+                    SaveFaxTiff(NewFileName, xReso, yReso)
+                    RewriteTiff(NewFileName)
+                    myFaxSaved = True
+                End Try
+                If Not myFaxSaved Then
+                    'Save TIFF---------------------------------------------------------------------------------------
+                    Dim myMultiFrameParameters As New Imaging.EncoderParameters(1)
+                    myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.FrameDimensionPage))
+                    Dim myBitmap As New Bitmap(_TempFile)
+                    ' Page 0 is the edited image already written by Save. Pages 1 and up come from the
+                    ' temp copy made at load, so they keep their original pixels and metadata. A
+                    ' single-page file skips this loop.
+                    For x As Integer = 1 To myBitmap.GetFrameCount(Imaging.FrameDimension.Page) - 1
+                        myBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, x)
+                        bm.SaveAdd(myBitmap, myMultiFrameParameters)
+                    Next x
+                    ' The Flush flag closes the multi-frame file; without it the output is left open
+                    ' and incomplete.
+                    myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
+                    bm.SaveAdd(myMultiFrameParameters)
+                    myBitmap.Dispose()
+                End If
                 bm.Dispose()
+                If myTagsLeft Then WriteTags(NewFileName, "taglib/tiff")
                 'Save TIFF---------------------------------------------------------------------------------------
             Case Else
                 Select Case GetCompression()
                     Case 5 'LZW Compression
                         myEncoderParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Compression, Convert.ToInt64(2))
-                    Case 6 'PackBits Compression
+                    Case 32773 'PackBits Compression
                         myEncoderParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Compression, Convert.ToInt64(5))
                     Case 0, 1, 2, 7, 8 'Uncompressed
                         myEncoderParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Compression, Convert.ToInt64(6))
                 End Select
-                For Each myPropertyItem As Imaging.PropertyItem In _ImageProperties
-                    _ImageTemp.SetPropertyItem(myPropertyItem)
-                Next
+                Dim myTagsLeft As Boolean = Not CopyProperties(_ImageTemp)
 
                 _Image.Dispose()
                 myEncoderParameters.Param(1) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.MultiFrame))
-                _ImageTemp.SetResolution(xReso, yReso)
+                If xReso > 0 AndAlso yReso > 0 Then _ImageTemp.SetResolution(xReso, yReso)
                 _ImageTemp.Save(NewFileName, myImageCodecInfo, myEncoderParameters)
                 'Save TIFF---------------------------------------------------------------------------------------
                 Dim myMultiFrameParameters As New Imaging.EncoderParameters(1)
                 myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.FrameDimensionPage))
                 Dim myBitmap As New Bitmap(_TempFile)
-                For x As Integer = 1 To myBitmap.GetFrameCount(Imaging.FrameDimension.Page) - 1
-                    myBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, x)
-                    _ImageTemp.SaveAdd(myBitmap, myMultiFrameParameters)
-                Next x
-                myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
-                _ImageTemp.SaveAdd(myMultiFrameParameters)
+                Try
+                    For x As Integer = 1 To myBitmap.GetFrameCount(Imaging.FrameDimension.Page) - 1
+                        myBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, x)
+                        _ImageTemp.SaveAdd(myBitmap, myMultiFrameParameters)
+                    Next x
+                    myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
+                    _ImageTemp.SaveAdd(myMultiFrameParameters)
+                Catch ex As NotImplementedException
+                    RewriteTiff(NewFileName)
+                End Try
                 'Save TIFF---------------------------------------------------------------------------------------
                 _Image.Dispose()
+                If myTagsLeft Then WriteTags(NewFileName, "taglib/tiff")
         End Select
         ' _Image is rebuilt from _ImageTemp so the object stays usable after saving. In the Group
         ' 3/4 branch _ImageTemp is still the 32bpp copy, so the in-memory image is not reduced to
@@ -892,9 +902,7 @@ Public Class ExifCom
         ' below.
         _Image = New Bitmap(_ImageTemp)
         'Transfers property data to the new image
-        For Each myPropertyItem As Imaging.PropertyItem In _ImageProperties
-            _Image.SetPropertyItem(myPropertyItem)
-        Next
+        If Not CopyProperties(_Image) Then ReadBack(NewFileName)
         _ImageTemp.Dispose()
     End Sub
 
@@ -905,7 +913,7 @@ Public Class ExifCom
         For i As Integer = 0 To _Image.PropertyIdList.Length - 1
             If _Image.PropertyIdList(i) = 259 Then
                 myCompressionProperty = _Image.PropertyItems(i)
-                myReturn = Convert.ToInt16(myCompressionProperty.Value(0))
+                myReturn = BitConverter.ToUInt16(myCompressionProperty.Value, 0)
             End If
         Next
         Return myReturn
@@ -922,17 +930,135 @@ Public Class ExifCom
         Dim yReso As Single = _Image.VerticalResolution
         Dim xReso As Single = _Image.HorizontalResolution
 
-        For Each myPropertyItem As Imaging.PropertyItem In _ImageProperties
-            _ImageTemp.SetPropertyItem(myPropertyItem)
-        Next
+        Dim myTagsLeft As Boolean = Not CopyProperties(_ImageTemp)
         _Image.Dispose()
-        _ImageTemp.SetResolution(xReso, yReso)
+        If xReso > 0 AndAlso yReso > 0 Then _ImageTemp.SetResolution(xReso, yReso)
         _ImageTemp.Save(NewFileName, Imaging.ImageFormat.Jpeg)
+        If myTagsLeft Then WriteTags(NewFileName, "taglib/jpeg")
         _Image = New Bitmap(_ImageTemp)
-        For Each myPropertyItem As Imaging.PropertyItem In _ImageProperties
-            _Image.SetPropertyItem(myPropertyItem)
-        Next
+        If Not CopyProperties(_Image) Then ReadBack(NewFileName)
         _ImageTemp.Dispose()
+    End Sub
+
+    '' -- Copies _ImageProperties onto a bitmap; False where GDI+ cannot add them \\
+    '' -- (libgdiplus refuses on a bitmap made in memory) \\
+    Private Function CopyProperties(ByVal Target As Bitmap) As Boolean
+        Try
+            For Each myPropertyItem As Imaging.PropertyItem In _ImageProperties
+                Target.SetPropertyItem(myPropertyItem)
+            Next
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    '' -- Where the tags could not be copied, the saved file is loaded again (libgdiplus reads tags from files only) \\
+    Private Sub ReadBack(ByVal FileName As String)
+        _Image.Dispose()
+        _Image = CType(Image.FromFile(FileName), Bitmap)
+    End Sub
+
+    '' -- libgdiplus loads from a TIFF only the tags it knows: the byte, ASCII and undefined ones \\
+    '' -- of the first directory that it left out are added through TagLibSharp \\
+    Private Sub ReadTags(ByVal FileName As String)
+        Using myFile As TagLib.File = TagLib.File.Create(FileName, "taglib/tiff", TagLib.ReadStyle.Average)
+            Dim myTag As TagLib.IFD.IFDTag = CType(myFile.GetTag(TagLib.TagTypes.TiffIFD), TagLib.IFD.IFDTag)
+            For Each myEntry As TagLib.IFD.IFDEntry In myTag.Structure.Directories(0).Values
+                Dim myType As UShort, myCount As UInteger
+                Dim myData As TagLib.ByteVector = myEntry.Render(False, 0, myType, myCount)
+                If (myType = 1 OrElse myType = 2 OrElse myType = 7) AndAlso Array.IndexOf(_Image.PropertyIdList, CInt(myEntry.Tag)) < 0 Then
+                    Dim myProperty As Imaging.PropertyItem = NewPropertyItem()
+                    myProperty.Id = myEntry.Tag
+                    myProperty.Len = myData.Count
+                    myProperty.Type = CShort(myType)
+                    myProperty.Value = myData.Data
+                    _Image.SetPropertyItem(myProperty)
+                End If
+            Next
+        End Using
+    End Sub
+
+    '' -- libgdiplus writes no property items into a saved file, so the byte, ASCII and \\
+    '' -- undefined ones (the types the setters write) go in through TagLibSharp \\
+    Private Sub WriteTags(ByVal FileName As String, ByVal MimeType As String)
+        Using myFile As TagLib.File = TagLib.File.Create(FileName, MimeType, TagLib.ReadStyle.Average)
+            Dim myTag As TagLib.IFD.IFDTag = CType(myFile.GetTag(TagLib.TagTypes.TiffIFD, True), TagLib.IFD.IFDTag)
+            For Each myItem As Imaging.PropertyItem In _ImageProperties
+                ' GDI+ numbers GPS tags from 0 and puts EXIF tags beside the others; each goes back to its own directory.
+                Dim myIFD As TagLib.IFD.IFDStructure = If(myItem.Id < &H20, myTag.GPSIFD, If([Enum].IsDefined(GetType(TagLib.IFD.Tags.ExifEntryTag), CUShort(myItem.Id)), myTag.ExifIFD, myTag.Structure))
+                Select Case myItem.Type
+                    Case 1
+                        myIFD.SetEntry(0, New TagLib.IFD.Entries.ByteVectorIFDEntry(CUShort(myItem.Id), New TagLib.ByteVector(myItem.Value)))
+                    Case 2
+                        myIFD.SetEntry(0, New TagLib.IFD.Entries.StringIFDEntry(CUShort(myItem.Id), GetString(myItem.Value)))
+                    Case 7
+                        myIFD.SetEntry(0, New TagLib.IFD.Entries.UndefinedIFDEntry(CUShort(myItem.Id), New TagLib.ByteVector(myItem.Value)))
+                End Select
+            Next
+            myFile.Save()
+        End Using
+    End Sub
+
+    '' -- libgdiplus cannot write a 1bpp TIFF: LibTiff.NET writes bm's bits, uncompressed, as a file of one page \\
+    Private Sub SaveFaxTiff(ByVal NewFileName As String, ByVal xReso As Single, ByVal yReso As Single)
+        Dim myData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadOnly, Imaging.PixelFormat.Format1bppIndexed)
+        Dim myLine(myData.Stride - 1) As Byte
+        Using myTiff As Tiff = Tiff.Open(NewFileName, "w")
+            myTiff.SetField(TiffTag.IMAGEWIDTH, bm.Width)
+            myTiff.SetField(TiffTag.IMAGELENGTH, bm.Height)
+            myTiff.SetField(TiffTag.BITSPERSAMPLE, 1)
+            myTiff.SetField(TiffTag.SAMPLESPERPIXEL, 1)
+            ' In bm, as in GDI+'s 1bpp palette, a set bit is white.
+            myTiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISBLACK)
+            myTiff.SetField(TiffTag.ROWSPERSTRIP, bm.Height)
+            myTiff.SetField(TiffTag.XRESOLUTION, xReso)
+            myTiff.SetField(TiffTag.YRESOLUTION, yReso)
+            myTiff.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH)
+            For y As Integer = 0 To bm.Height - 1
+                Runtime.InteropServices.Marshal.Copy(myData.Scan0 + y * myData.Stride, myLine, 0, myData.Stride)
+                myTiff.WriteScanline(myLine, y)
+            Next
+        End Using
+        bm.UnlockBits(myData)
+    End Sub
+
+    '' -- libgdiplus writes one frame, uncompressed: LibTiff.NET writes the file again from that frame in the \\
+    '' -- compression of the temp copy, then adds pages 1 and up of the temp copy as they are \\
+    Private Sub RewriteTiff(ByVal NewFileName As String)
+        Dim myFirstPage As String = Path.GetTempFileName()
+        File.Copy(NewFileName, myFirstPage, True)
+        Using myTiff As Tiff = Tiff.Open(NewFileName, "w"), myFirst As Tiff = Tiff.Open(myFirstPage, "r"), mySource As Tiff = Tiff.Open(_TempFile, "r")
+            CopyPage(myFirst, myTiff, mySource.GetField(TiffTag.COMPRESSION)(0).ToInt())
+            For myPage As Short = 1 To mySource.NumberOfDirectories() - 1
+                mySource.SetDirectory(myPage)
+                CopyPage(mySource, myTiff, mySource.GetField(TiffTag.COMPRESSION)(0).ToInt())
+            Next
+        End Using
+        File.Delete(myFirstPage)
+    End Sub
+
+    '' -- One page from Source to Target: its strips as they are, or row by row into NewCompression \\
+    Private Shared Sub CopyPage(ByVal Source As Tiff, ByVal Target As Tiff, ByVal NewCompression As Integer)
+        Dim myTags As TiffTag() = {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.SAMPLESPERPIXEL, TiffTag.PHOTOMETRIC, TiffTag.PLANARCONFIG, TiffTag.COMPRESSION, TiffTag.ROWSPERSTRIP, TiffTag.FILLORDER, TiffTag.PREDICTOR, TiffTag.COLORMAP, TiffTag.EXTRASAMPLES, TiffTag.T4OPTIONS, TiffTag.T6OPTIONS, TiffTag.XRESOLUTION, TiffTag.YRESOLUTION, TiffTag.RESOLUTIONUNIT, TiffTag.SUBFILETYPE, TiffTag.PAGENUMBER}
+        For Each myTag As TiffTag In myTags
+            Dim myValue As FieldValue() = Source.GetField(myTag)
+            If myValue IsNot Nothing Then Target.SetField(myTag, Array.ConvertAll(myValue, Function(v) v.Value))
+        Next
+        If Source.GetField(TiffTag.COMPRESSION)(0).ToInt() = NewCompression Then
+            For myStrip As Integer = 0 To Source.NumberOfStrips() - 1
+                Dim myBytes(CInt(Source.RawStripSize(myStrip)) - 1) As Byte
+                Target.WriteRawStrip(myStrip, myBytes, Source.ReadRawStrip(myStrip, myBytes, 0, myBytes.Length))
+            Next
+        Else
+            Target.SetField(TiffTag.COMPRESSION, NewCompression)
+            Dim myLine(Source.ScanlineSize() - 1) As Byte
+            For y As Integer = 0 To Source.GetField(TiffTag.IMAGELENGTH)(0).ToInt() - 1
+                Source.ReadScanline(myLine, y)
+                Target.WriteScanline(myLine, y)
+            Next
+        End If
+        Target.WriteDirectory()
     End Sub
     Private Shared Function GetEncoderInfo(ByVal mimeType As String) As Imaging.ImageCodecInfo
         Dim j As Integer
@@ -968,12 +1094,16 @@ Public Class ExifCom
         Runtime.InteropServices.Marshal.WriteByte(bmd.Scan0, index, p)
     End Sub
 
+    '' -- PropertyItem has no public constructor; an empty one is made without calling it \\
+    Private Function NewPropertyItem() As Imaging.PropertyItem
+        Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Imaging.PropertyItem)), Imaging.PropertyItem)
+    End Function
+
     '' -- WINDOWS SPECIFIC EXIF TAGS \\\
     Private Sub SetPropertyWindows(ByVal PropertyID As Integer, ByVal PropertyString As String)
         Dim myByteArray As Byte()
-        ' PropertyItem has no public constructor, so an existing item is reused as a template and
-        ' overwritten. An image with no property items makes this index throw.
-        Dim myProperty As Imaging.PropertyItem = _Image.PropertyItems(0)
+        ' PropertyItem has no public constructor, so an empty one is made without it.
+        Dim myProperty As Imaging.PropertyItem = NewPropertyItem()
         ' Windows XP tags hold UTF-16LE text with type 1 (bytes), and no terminating NUL is
         ' appended. Example: "ab" becomes 4 bytes.
         myByteArray = System.Text.Encoding.Unicode.GetBytes(PropertyString)
@@ -1004,7 +1134,7 @@ Public Class ExifCom
     '' -- Theses are Cross Platform EXIF Tag Properties \\\
     Private Sub SetProperty(ByVal TagName As TagName, ByVal PropertyValue As String, ByVal TagData As TagData)
         Dim myByteArray As Byte()
-        Dim myProperty As Imaging.PropertyItem = _Image.PropertyItems(0)
+        Dim myProperty As Imaging.PropertyItem = NewPropertyItem()
         ' ASCII text plus a NUL terminator that is counted in Len; "abc" gives 4 bytes. Characters
         ' outside ASCII are stored as "?".
         myByteArray = System.Text.Encoding.ASCII.GetBytes(PropertyValue & vbNullChar)
@@ -1018,7 +1148,7 @@ Public Class ExifCom
     '' -- Cross Platform Exif Data \\\
     Public Sub SetPropertyRaw(ByVal TagName As TagName, ByVal PropertyValue As String, ByVal TagData As TagData)
         Dim myByteArray As Byte()
-        Dim myProperty As Imaging.PropertyItem = _Image.PropertyItems(0)
+        Dim myProperty As Imaging.PropertyItem = NewPropertyItem()
         Dim myDefault As Byte() = {0}
         myByteArray = myDefault
         ' The case labels are TagData members chosen for their values: 2 (ASCII), 5 (RATIONAL), 7
@@ -1028,8 +1158,8 @@ Public Class ExifCom
             Case TagData.GpsLatitudeRef 'value = 2-4 Bytes
                 myByteArray = System.Text.Encoding.ASCII.GetBytes(PropertyValue & vbNullChar)
                 myProperty.Id = TagName
-                ' Tag 132 is stored with Len fixed at 20, whatever the string length.
-                If TagName = 132 Then
+                ' Tag &H132 (DateTime) is stored with Len fixed at 20, whatever the string length.
+                If TagName = &H132 Then
                     myProperty.Len = 20
                 Else
                     myProperty.Len = myByteArray.GetLength(0)
@@ -1066,7 +1196,7 @@ Public Class ExifCom
             Case TagData.GridSize
                 ' An 8-byte prefix goes before the text and no NUL is added. GetExifRaw strips
                 ' these 8 bytes for tag 37510, and the type is forced to 7.
-                Dim myPrefix As Byte() = {41, 53, 43, 49, 49, 0, 0, 0}
+                Dim myPrefix As Byte() = {&H41, &H53, &H43, &H49, &H49, 0, 0, 0}
                 myByteArray = System.Text.Encoding.ASCII.GetBytes(PropertyValue)
                 Dim values As Byte() = myPrefix
                 Array.Resize(values, values.Length + myByteArray.Length)
@@ -1117,8 +1247,7 @@ Public Class ExifCom
                         End Try
                     Case TagData.GridSize
                         Try
-                            ' 37510 is &H9286, the value shared by TagName.XPKeyword and
-                            ' ExifUserComment. The first 8 characters are dropped to skip the
+                            ' 37510 is &H9286, ExifUserComment. The first 8 characters are dropped to skip the
                             ' prefix that SetPropertyRaw writes.
                             If myProperty.Id = 37510 Then 'Temporary fix for System Exception Bug
                                 myPropertyString = GetString(myProperty.Value).Substring(8)
@@ -1199,10 +1328,10 @@ Public Class ExifCom
          If disposing Then
             ' The temp copy is deleted only on an explicit Dispose, and once it is gone,
             ' SaveAsTiff cannot read the extra pages.
-            _Image.Dispose()
+            _Image?.Dispose()
             If System.IO.File.Exists(_TempFile) = True Then System.IO.File.Delete(_TempFile)
          End If
-         _Image.Dispose()
+         _Image?.Dispose()
       End If
       Me.disposedValue = True
    End Sub
