@@ -20,6 +20,10 @@ Module SIModule
 
         JobCheck(strOEM & "Service")
 
+        For Each MyJob As ServiceJob In myJobsCollection
+            MyJob.JobRunCheck()
+        Next
+
         ' ^^ add application main method calls here ^^
     End Sub
 
@@ -116,6 +120,12 @@ Module SIModule
     Public Sub ServiceStop(ByVal ServiceName As String)
         Try
             ' A failure here is reported by log and email and never rethrown.
+            ' ServiceController is not implemented on Mono: mono-service stops the service on TERM,
+            ' which it handles only once OnStart has returned, so it is sent a few seconds later.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                Process.Start("/bin/sh", "-c ""sleep 5; kill -TERM " & Process.GetCurrentProcess.Id & """")
+                Exit Sub
+            End If
             Dim ServiceMe As New System.ServiceProcess.ServiceController(ServiceName)
 
             ServiceMe.Stop()
