@@ -110,9 +110,9 @@ namespace SimpleCoverSheet
                     throw new InvalidOperationException(
                         String.Format(SimpleCoverSheet.Localization.Localizer.Error_ExpectedObjectOfType, "Hashtable"));
 
-                // The text box is filled from the "Name" key, while GetPageValues writes to
-                // "Text"; a missing key gives an empty box.
-                txtText.Text = (string)m_htTextLabelData["Name"];
+                // The text box shows the "Text" key that GetPageValues writes; a missing key gives
+                // an empty box.
+                txtText.Text = (string)m_htTextLabelData["Text"];
 
 
             }

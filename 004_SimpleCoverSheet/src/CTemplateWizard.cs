@@ -179,7 +179,13 @@ namespace SimpleCoverSheet
 				SetPagesSequence(m_lstWizards[m_iActiveWizard + 1].PagesInSequence);
 			}
 			else
-				base.CreatePagesSequence(currentPageNumber);
+			{
+				// The active sub-wizard decides what follows its own page (Pages of this form hold
+				// only the first sub-wizard's pages); its remaining pages then follow here.
+				SimpleCoverSheet.frmWizardBase cwz = m_lstWizards[m_iActiveWizard];
+				cwz.CreatePagesSequence(cwz.Pages.IndexOf(ActivePage));
+				frmWizard_PagesSequenceChanged(cwz, EventArgs.Empty);
+			}
 		}
 
 
@@ -255,11 +261,11 @@ namespace SimpleCoverSheet
 								}
 								m_lstWizards.Add(cwz);
 							}
-							// The walk is depth-first: a component's wizard is listed before the
-							// wizards of its children.
-							if (elementsCollection[j].ChildElements != null)
-								GetConfigurationWizards(elementsCollection[j].ChildElements);
 						}
+						// The walk is depth-first: a component's wizard is listed before the
+						// wizards of its children. A group element has no component, only children.
+						if (elementsCollection[j].ChildElements != null)
+							GetConfigurationWizards(elementsCollection[j].ChildElements);
 					}
 				}
 			}
@@ -275,6 +281,7 @@ namespace SimpleCoverSheet
 			this.ClearPageSequence();
 
 			//Get next pages.
+			AddPagesToForm(m_lstWizards[m_iActiveWizard].GetNextPages());
 			SetPagesSequence(m_lstWizards[m_iActiveWizard].GetNextPages());
 		}
 

@@ -9,8 +9,13 @@ namespace SimpleCoverSheet
 {
 	public class CUtils
 	{
-		[DllImport("user32")]
-		public static extern void LockWindowUpdate(IntPtr hWnd);
+		[DllImport("user32", EntryPoint = "LockWindowUpdate")]
+		private static extern void LockWindowUpdateNative(IntPtr hWnd);
+		// Mono's user32 has no LockWindowUpdate; the form then just repaints as it changes.
+		public static void LockWindowUpdate(IntPtr hWnd)
+		{
+			try { LockWindowUpdateNative(hWnd); } catch (EntryPointNotFoundException) { } catch (DllNotFoundException) { }
+		}
 		[DllImport("user32.dll")]
 		private static extern int GetAsyncKeyState(int key);
 
@@ -115,6 +120,42 @@ namespace SimpleCoverSheet
 			// Any nonzero result counts, so a key pressed since the previous query also reports
 			// true.
 			return (GetAsyncKeyState((int)key) != 0);
+		}
+
+		/// <summary>A length in one unit given in another; dpi is the pixel density for Pixel and Display.</summary>
+		public static float Convert(System.Drawing.GraphicsUnit from, System.Drawing.GraphicsUnit to, float value, float dpi)
+		{
+			return from == to ? value : value * UnitsPerInch(to, dpi) / UnitsPerInch(from, dpi);
+		}
+
+		private static float UnitsPerInch(System.Drawing.GraphicsUnit unit, float dpi)
+		{
+			switch (unit)
+			{
+				case System.Drawing.GraphicsUnit.Inch: return 1f;
+				case System.Drawing.GraphicsUnit.Point: return 72f;
+				case System.Drawing.GraphicsUnit.Document: return 300f;
+				case System.Drawing.GraphicsUnit.Millimeter: return 25.4f;
+				default: return dpi;
+			}
+		}
+
+		/// <summary>A rectangle in the given unit as whole pixels.</summary>
+		public static System.Drawing.Rectangle GetPixelRectangle(System.Drawing.RectangleF rect, System.Drawing.GraphicsUnit unit, float dpiX, float dpiY)
+		{
+			return System.Drawing.Rectangle.Round(new System.Drawing.RectangleF(
+				Convert(unit, System.Drawing.GraphicsUnit.Pixel, rect.X, dpiX), Convert(unit, System.Drawing.GraphicsUnit.Pixel, rect.Y, dpiY),
+				Convert(unit, System.Drawing.GraphicsUnit.Pixel, rect.Width, dpiX), Convert(unit, System.Drawing.GraphicsUnit.Pixel, rect.Height, dpiY)));
+		}
+
+		/// <summary>The size of text in pixels: with TextRenderer (GDI) when useTextRenderer is set, else with GDI+.</summary>
+		public static System.Drawing.Size MeasureString(string text, System.Drawing.Font font, bool useTextRenderer)
+		{
+			if (useTextRenderer)
+				return TextRenderer.MeasureText(text, font);
+			using (System.Drawing.Bitmap bmp = new System.Drawing.Bitmap(1, 1))
+			using (System.Drawing.Graphics g = System.Drawing.Graphics.FromImage(bmp))
+				return System.Drawing.Size.Ceiling(g.MeasureString(text, font));
 		}
 
 		#region Type Attribute Functions

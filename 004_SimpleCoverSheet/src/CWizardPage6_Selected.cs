@@ -62,9 +62,10 @@ namespace SimpleCoverSheet
 			this.chkLimitToList.Checked = ((ESCSFillType)m_htFieldInfo["FillType"] == ESCSFillType.scsDropDownList);
 
 			//GetAll fields
-			MainForm mainForm = (MainForm)this.ParentForm.Owner;
+			// A designer or the template wizard opens the wizard without an owner; the fields are then the main form's.
+			MainForm mainForm = this.ParentForm.Owner as MainForm ?? (MainForm)Application.OpenForms["MainForm"];
 			// The filter list offers every user database field except this field itself.
-			ArrayList fields = mainForm.ListFields(ESCSBarcodeType.scsUserDBBarcode, ESCSLabelType.scsUserDBLabel);
+			var fields = mainForm.ListFields(ESCSBarcodeType.scsUserDBBarcode, ESCSLabelType.scsUserDBLabel);
 			foreach (CCoversheetFieldControl Field in fields)
 			{
 				if(Field.Name != (string)m_htFieldInfo["Name"])

@@ -231,7 +231,7 @@ namespace SimpleCoverSheet
 		#region Helper Methods
 
 		/// <summary>
-		/// Tries the string as ODBC first, then as OLE DB, and returns true if either one opens.
+		/// Tries the string as ODBC first, then (on Windows) as OLE DB, and returns true if either one opens.
 		/// The connection is closed at once, and failure details are discarded.
 		/// </summary>
 		protected bool TestConnection(string connectionString)
@@ -249,7 +249,8 @@ namespace SimpleCoverSheet
 				}
 				catch
 				{
-
+					// Mono has no OLE DB: its OleDbConnection throws, and its finalizer then ends the process.
+					if (Type.GetType("Mono.Runtime") == null)
 					using (System.Data.OleDb.OleDbConnection ocn = new System.Data.OleDb.OleDbConnection())
 					{
 						try

@@ -23,7 +23,7 @@ namespace SimpleCoverSheet
       IRegObject SRR = default( IRegObject );
       // Loaded at run time from the application folder, so the library must sit beside the
       // executable.
-      SRR = ( IRegObject ) Assembly.LoadFrom( AppDomain.CurrentDomain.BaseDirectory + "SimpleRegister.Net.dll" ).CreateInstance( "SimpleRegister.RegObject" );
+      SRR = ( IRegObject ) Assembly.LoadFrom( Path.Combine( AppDomain.CurrentDomain.BaseDirectory, "SimpleRegister.Net.dll" ) ).CreateInstance( "SimpleRegister.RegObject" );
       SRR.FingerPrintOptionsCode = 0x4080;
       SRR.MainLicenseFileName = Path.Combine( Folders.GetWritableAppDataPath( "SimpleCoversheet" ), "scseng04.dll" );
       SRR.MainLicenseFilePassword = "LICENSE_FILE_PASSWORD_PLACEHOLDER";

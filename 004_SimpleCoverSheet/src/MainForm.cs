@@ -1505,6 +1505,8 @@ namespace SimpleCoverSheet
 					SCSLog.ShowError(Localizer.PrintingIsAvailableOnlyInUserMode);
 					return;
 				}
+				// A required field left empty stops printing, as it stops every other output.
+				if (!CheckRequiredFields()) return;
 				CPrintCoverSheet cPrintCoverSheet = new CPrintCoverSheet(m_userBinder);
 				// After a successful print the panel is reset, ready for the next sheet.
 				if (m_userBinder.CanPrint())

@@ -11,17 +11,17 @@ using System.Globalization;
 using System.Runtime.InteropServices;
 using System.Security.Permissions;
 
-using CalnoNor;
-using CalnoNor.Controls;
+using SimpleCoversheet;
+using SimpleCoversheet.Controls;
 using System.Runtime.Serialization;
-using CalnoNor.Controls.Utils;
-using CalnoNor.Utils;
+using SimpleCoversheet.Controls.Utils;
+using SimpleCoverSheet.Utils;
 using System.Diagnostics;
 using BarcodeConfigurator;
 using Simple.FileFunctions;
-using CalnoNor.Localization;
+using SimpleCoverSheet.Localization;
 
-namespace CalnoNor 
+namespace SimpleCoverSheet
 {
     
     [
@@ -29,7 +29,7 @@ namespace CalnoNor
     CCustomClassName("ClassName_CCoversheet"),
     Serializable()
     ]
-    public class CCoversheet : System.Windows.Forms.Panel, ISerializable, IDeserializationCallback, IXmlSerializable, INotifyPropertyChanged, ICustomTypeDescriptor, CalnoNor.Controls.IMeasureUnitsDependant
+    public class CCoversheet : System.Windows.Forms.Panel, ISerializable, IDeserializationCallback, IXmlSerializable, INotifyPropertyChanged, ICustomTypeDescriptor, SimpleCoversheet.Controls.IMeasureUnitsDependant
     {
         [DllImport("gdi32.dll")]
         static extern int GetDeviceCaps(IntPtr hdc, int nIndex);
@@ -150,7 +150,7 @@ namespace CalnoNor
             /// <summary>
             /// Defines what order to iterate the running index barcodes in the cover sheet.
             /// </summary>
-            public CalnoNor.Configuration.FillOrder FillOrder
+            public SimpleCoverSheet.Configuration.FillOrder FillOrder
             {
                 get { return m_eFillOrder; }
                 set
@@ -215,8 +215,8 @@ namespace CalnoNor
         /// <summary>
         /// Gets or sets the image that is displayed on the cover sheet background.
         /// </summary>
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.ImageTypeConverter))]
-        [Editor(typeof(CalnoNor.Controls.CImageEditor), typeof(UITypeEditor))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.ImageTypeConverter))]
+        [Editor(typeof(SimpleCoversheet.Controls.CImageEditor), typeof(UITypeEditor))]
         [Category("Appearance")]
         [Browsable(true)]
         public override Image BackgroundImage
@@ -269,7 +269,7 @@ namespace CalnoNor
         /// </summary>
         [Browsable(true)]
         [DefaultValue(BOOL_DEAFAULT_PRINT_BACKGROUNDIMAGE)]
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.BooleanTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.BooleanTypeConverter))]
         [Category("Appearance")]
         public bool PrintBackgroundImage
         {
@@ -421,7 +421,7 @@ namespace CalnoNor
         /// </summary>
         [Browsable(true)]
         [DefaultValue(BOOL_DEAFULT_SNAP_TO_GRID)]
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.BooleanTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.BooleanTypeConverter))]
         [Category("Layout")]
         public bool SnapToGrid
         {
@@ -458,7 +458,7 @@ namespace CalnoNor
         /// </summary>
         [Browsable(true)]
         [DefaultValue(DEFAULT_SHOW_GRID)]
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.BooleanTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.BooleanTypeConverter))]
         [Category("Layout")]
         public bool ShowGrid
         {
@@ -561,7 +561,7 @@ namespace CalnoNor
         /// Gets or sets the grid size as a SizeF structure.
         /// </summary>
         [Browsable(true)]
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.SizeFTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.SizeFTypeConverter))]
         [Category("Layout")]
         public SizeF GridSizeF
         {
@@ -623,8 +623,8 @@ namespace CalnoNor
         /// <summary>
         /// Gets or sets the background color of the cover sheet.
         /// </summary>
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.ColorTypeConverter))]
-        [Editor(typeof(CalnoNor.Controls.TypeConverters.ColorUITypeEditor), typeof(UITypeEditor))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.ColorTypeConverter))]
+        [Editor(typeof(SimpleCoversheet.Controls.TypeConverters.ColorUITypeEditor), typeof(UITypeEditor))]
         public new Color BackColor
         {
             get
@@ -644,7 +644,7 @@ namespace CalnoNor
         /// <summary>
         /// Gets or sets the font within a user-configurable text control.
         /// </summary>
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.FontTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.FontTypeConverter))]
         public new Font Font
         {
             get
@@ -664,8 +664,8 @@ namespace CalnoNor
         /// <summary>
         /// Determines the fore color of the cover sheet.
         /// </summary>
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.ColorTypeConverter))]
-        [Editor(typeof(CalnoNor.Controls.TypeConverters.ColorUITypeEditor), typeof(UITypeEditor))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.ColorTypeConverter))]
+        [Editor(typeof(SimpleCoversheet.Controls.TypeConverters.ColorUITypeEditor), typeof(UITypeEditor))]
         public new Color ForeColor
         {
             get
@@ -1307,7 +1307,7 @@ namespace CalnoNor
         /// Gets or sets the measure units.
         /// </summary>
         [Category("Layout")]
-        [TypeConverter(typeof(CalnoNor.Controls.TypeConverters.EnumTypeConverter))]
+        [TypeConverter(typeof(SimpleCoversheet.Controls.TypeConverters.EnumTypeConverter))]
         [DefaultValue(GraphicsUnit.Millimeter)]
         public GraphicsUnit MeasureUnits
         {
@@ -1399,19 +1399,31 @@ namespace CalnoNor
             }
         }
 
+        /// <summary>
+        /// The sheet as printed and saved to PDF: Mono's Control.DrawToBitmap leaves out the child
+        /// controls and its new bitmaps have no resolution, so the sheet and its fields are drawn
+        /// back to front into a bitmap that takes the sheet's dpi.
+        /// </summary>
+        public new void DrawToBitmap(Bitmap bitmap, Rectangle targetBounds)
+        {
+            bitmap.SetResolution(this.DpiX, this.DpiY);
+            using (Graphics g = Graphics.FromImage(bitmap))
+                SimpleCoverSheet.Designer.CControlRenderer.Render(this, g, targetBounds.Location);
+        }
+
         public void ReorderIterationNumbers()
         {
             switch (this.FillOrder)
             {
-                case CalnoNor.Configuration.FillOrder.PerPage:
+                case SimpleCoverSheet.Configuration.FillOrder.PerPage:
 
                     foreach (IComponent comp in m_lstComponents)
                     {
                         // Only CBindingSource components are numbered. A field control bound to
                         // anything else, or to nothing, keeps its current IterationOrderValue.
-                        if (comp is CalnoNor.Controls.CBindingSource)
+                        if (comp is SimpleCoversheet.Controls.CBindingSource)
                         {
-                            CalnoNor.Controls.CBindingSource source = (CalnoNor.Controls.CBindingSource)comp;
+                            SimpleCoversheet.Controls.CBindingSource source = (SimpleCoversheet.Controls.CBindingSource)comp;
 
                             SortedDictionary<long, CCoversheetFieldControl> dictOrdered = new SortedDictionary<long, CCoversheetFieldControl>();
 
@@ -1487,13 +1499,13 @@ namespace CalnoNor
                     break;
 
 
-                case CalnoNor.Configuration.FillOrder.PerElement:
+                case SimpleCoverSheet.Configuration.FillOrder.PerElement:
 
                     foreach (IComponent comp in m_lstComponents)
                     {
-                        if (comp is CalnoNor.Controls.CBindingSource)
+                        if (comp is SimpleCoversheet.Controls.CBindingSource)
                         {
-                            CalnoNor.Controls.CBindingSource source = (CalnoNor.Controls.CBindingSource)comp;
+                            SimpleCoversheet.Controls.CBindingSource source = (SimpleCoversheet.Controls.CBindingSource)comp;
 
                             SortedDictionary<long, CCoversheetFieldControl> dictOrdered = new SortedDictionary<long, CCoversheetFieldControl>();
 
@@ -1893,7 +1905,7 @@ namespace CalnoNor
         {
             CCustomizedUserControl[] arrTemp = new CCustomizedUserControl[0];
 
-            CalnoNor.Utils.CBinarySerializeHelper.GetObjectData(this, info);
+            SimpleCoverSheet.Utils.CBinarySerializeHelper.GetObjectData(this, info);
 
             // Every child control must be a CCustomizedUserControl; CopyTo into this array throws
             // for any other type.
@@ -1913,7 +1925,7 @@ namespace CalnoNor
 
         void IDeserializationCallback.OnDeserialization(object sender)
         {
-            CalnoNor.Utils.CBinarySerializeHelper.DeserializeObjectProperties(this, this.m_siSerializationInfo);
+            SimpleCoverSheet.Utils.CBinarySerializeHelper.DeserializeObjectProperties(this, this.m_siSerializationInfo);
             
 
             // The page size is recalculated after the properties are restored, since units, paper

@@ -49,8 +49,7 @@ namespace SimpleCoverSheet.Configuration
                 {
                     if (ms_Instance == null)
                     {
-                        // Load always returns a new object holding the defaults above and does not
-                        // read the configuration file.
+                        // Load reads the file that Save writes; without one, the defaults above stay.
                         ms_Instance = CConfiguration.Load();
                     }
                     return ms_Instance;
@@ -150,6 +149,16 @@ namespace SimpleCoverSheet.Configuration
         private static CConfiguration Load()
         {
             CConfiguration cCoversheet = new CConfiguration();
+            // An unreadable file is logged and the defaults are used, so the program still starts.
+            try
+            {
+                if (File.Exists(CConfiguration.ConfigFileName))
+                    cCoversheet = SerializeUtility.DeserializeXML<CConfiguration>(CConfiguration.ConfigFileName);
+            }
+            catch (Exception e)
+            {
+                SimpleCoverSheetShared.Log.SCSLog.WriteError(new ApplicationException(Localizer.Error_UnexpectedErrorOccured, e));
+            }
             return cCoversheet;
         }
     }

@@ -48,7 +48,7 @@ namespace SimpleCoverSheet.ControlDesigners
             // The designer's default initialization may overwrite Text, so it is saved first and
             // restored afterwards to keep the text given at creation.
             string strText = this.Control.Text;
-            base.InitializeNewComponent(defaultValues);
+            try { base.InitializeNewComponent(defaultValues); } catch (NotImplementedException) { } // Mono's ControlDesigner has no body for it
             this.Control.Text = strText;
             // A new barcode only survives if the wizard is confirmed; on any other result the
             // component is destroyed and no action list is registered.
@@ -96,7 +96,7 @@ namespace SimpleCoverSheet.ControlDesigners
             }
             // The action list is registered before the base initialization runs.
             this.AddActionsListToService();
-            base.InitializeExistingComponent (defaultValues);
+            try { base.InitializeExistingComponent(defaultValues); } catch (NotImplementedException) { } // Mono's ControlDesigner has no body for it
         }
 
 

@@ -43,7 +43,7 @@ namespace SimpleCoverSheet.ControlDesigners
             // Text is saved before base initialization and restored afterwards so that the default
             // initialization cannot replace it.
             string strText = this.Control.Text;
-            base.InitializeNewComponent(defaultValues);
+            try { base.InitializeNewComponent(defaultValues); } catch (NotImplementedException) { } // Mono's ControlDesigner has no body for it
             this.Control.Text = strText;
             // A new label is kept only when the wizard returns OK; otherwise it is destroyed and
             // no action list is registered.
@@ -88,7 +88,7 @@ namespace SimpleCoverSheet.ControlDesigners
                 }
             }
             this.AddActionsListToService();
-            base.InitializeExistingComponent(defaultValues);
+            try { base.InitializeExistingComponent(defaultValues); } catch (NotImplementedException) { } // Mono's ControlDesigner has no body for it
         }
 
 

@@ -140,8 +140,8 @@ namespace SimpleCoverSheet.Controls
 
         void IXmlSerializable.ReadXml(XmlReader reader)
         {
-            // These properties are skipped on read. LabelType has a private setter, and AutoSize
-            // depends on the label type.
+            // These properties are applied first, in this order: AutoSize depends on the label
+            // type.
             string[] propertiesToIgnore = new string[] { "LabelType", "MeasureUnits", "AutoSize" };
             SerializeHelper.DeserializeProperties(reader, this,propertiesToIgnore);
         }

@@ -686,9 +686,6 @@ namespace SimpleCoverSheet.Designer
                         {
                             recComponentBounds = pnlComponent.Bounds;
                           
-                            ///Convert bounds rectangle into coversheet coordinates
-                            recComponentBounds = CoverSheet.RectangleToScreen(recComponentBounds);
-                            recComponentBounds = this.m_dscDesignSurface.DocumentHostPanel.RectangleToClient(recComponentBounds);
 
                             if (recComponentBounds.Contains(ptSelectionStart))
                             {

@@ -165,11 +165,12 @@ namespace SimpleCoverSheet.Designer
         }
 
         /// <summary>
-        /// Left empty on purpose: erasing the background would paint over the controls under the
-        /// transparent overlay.
+        /// Paints the controls under the overlay as its background: Mono ignores WS_EX_TRANSPARENT
+        /// and would leave the overlay black.
         /// </summary>
         protected override void OnPaintBackground(System.Windows.Forms.PaintEventArgs pevent)
         {
+            CControlRenderer.PaintSiblingsBelow(this, pevent.Graphics);
         }
         
         #endregion

@@ -98,6 +98,21 @@ namespace SimpleCoverSheet.Designer
         AddCommand(mcs, m_mcmdCopyCommand  = new MenuCommand(new EventHandler(CopyCommandHandler),  StandardCommands.Copy));
         AddCommand(mcs, m_mcmdCutCommand   = new MenuCommand(new EventHandler(CutCommandHandler),   StandardCommands.Cut ));
         AddCommand(mcs, m_mcmdDeleteCommand= new MenuCommand(new EventHandler(DeleteCommandHandler),StandardCommands.Delete ));
+        AddCommand(mcs, new EventHandler(SelectAllCommandHandler), StandardCommands.SelectAll);
+      }
+    }
+
+    /// <summary>
+    /// Selects every control on the sheet (the sheet itself stays unselected)
+    /// </summary>
+    private void SelectAllCommandHandler(object sender, EventArgs e)
+    {
+      Control root = m_Host.RootComponent as Control;
+      if ((SelectionService != null) && (root != null))
+      {
+        Control[] controls = new Control[root.Controls.Count];
+        root.Controls.CopyTo(controls, 0);
+        SelectionService.SetSelectedComponents(controls, SelectionTypes.Replace);
       }
     }
 

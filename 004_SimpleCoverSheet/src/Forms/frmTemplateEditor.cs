@@ -118,12 +118,11 @@ namespace SimpleCoverSheet.Forms
                 this.m_cstTemplate.TryGetValue(tnNode.Text,out tTempCTemplateElement);
                 aTempCTemplateElementCollection.Add(tTempCTemplateElement);
             }
-            this.m_cstTemplate.GroupTemplateElements(aTempCTemplateElementCollection);
             try
             {
-                // Lookups elsewhere go by node Text, so this node only maps to an element if the
-                // template has one with this name.
-                TreeNode newNode = new TreeNode("ConfigurationGroup");
+                CTemplateElement group = this.m_cstTemplate.GroupTemplateElements(aTempCTemplateElementCollection);
+                // Lookups elsewhere go by node Text, so the node takes the group element's name.
+                TreeNode newNode = new TreeNode(group.Name);
                 List<TreeNode> nodesToProcess = new List<TreeNode>();
                 tnTempParent.Nodes.Add(newNode);
 

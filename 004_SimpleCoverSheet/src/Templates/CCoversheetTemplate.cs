@@ -207,8 +207,51 @@ namespace SimpleCoverSheet.Templates
             }
         }
 
-        public void GroupTemplateElements(CTemplateElementCollection ungroupedCollection)
+        /// <summary>
+        /// Moves sibling elements, in the given order, into a new group element appended to their
+        /// parent, as the template editor shows it. The group has no component; its name is
+        /// "ConfigurationGroup", numbered when taken. Returns the group.
+        /// </summary>
+        public CTemplateElement GroupTemplateElements(CTemplateElementCollection ungroupedCollection)
         {
+            if (ungroupedCollection == null || ungroupedCollection.Count == 0)
+            {
+                throw new ArgumentException("ungroupedCollection");
+            }
+
+            // The caller's collection is not the elements' owner, so the parent is found by search.
+            CTemplateElement parent = null;
+            foreach (CTemplateElement element in m_dicTemplateElements.Values)
+            {
+                if (element.ChildElements.Contains(ungroupedCollection[0]))
+                {
+                    parent = element;
+                }
+            }
+            if (parent == null)
+            {
+                throw new ArgumentException("ungroupedCollection");
+            }
+
+            string sGroupName = "ConfigurationGroup";
+            for (int i = 1; m_dicTemplateElements.ContainsKey(sGroupName); i++)
+            {
+                sGroupName = "ConfigurationGroup" + i.ToString();
+            }
+            CTemplateElement group = new CTemplateElement(sGroupName, parent.ChildElements.Count + 1);
+            foreach (CTemplateElement element in new List<CTemplateElement>(ungroupedCollection))
+            {
+                if (!parent.ChildElements.Remove(element))
+                {
+                    throw new NotSupportedException();
+                }
+                element.ConfigurationOrder = group.ChildElements.Count + 1;
+                group.ChildElements.Add(element);
+            }
+            group.ConfigurationOrder = parent.ChildElements.Count + 1;
+            parent.ChildElements.Add(group);
+            m_dicTemplateElements.Add(group.Name, group);
+            return group;
         }
 
         /// <summary>

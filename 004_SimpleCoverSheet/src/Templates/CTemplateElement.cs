@@ -176,6 +176,15 @@ namespace SimpleCoverSheet.Templates
             }
         }
 
+        /// <summary>
+        /// An element of no component, that groups the elements under it.
+        /// </summary>
+        internal CTemplateElement(string elementName, int configurationOrder)
+        {
+            Name = elementName;
+            ConfigurationOrder = configurationOrder;
+        }
+
         #endregion
         
 

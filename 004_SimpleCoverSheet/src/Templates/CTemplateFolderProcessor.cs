@@ -97,6 +97,16 @@ namespace SimpleCoverSheet.Templates
 
         #endregion
 
+        /// <summary>
+        /// The template files of the folder, whatever the case of their extension (".cst", ".CST"):
+        /// a file-name pattern matches case-sensitively where the file system does.
+        /// </summary>
+        public static string[] GetTemplateFiles(string folder)
+        {
+            return Array.FindAll(Directory.GetFiles(folder, "*", SearchOption.TopDirectoryOnly),
+                delegate(string file) { return string.Equals(Path.GetExtension(file), STR_TEMPLATEFILES_EXTENSION, StringComparison.OrdinalIgnoreCase); });
+        }
+
         #region public void LoadTemplateDetails(object stateObject)
 
         /// <summary>
@@ -109,7 +119,7 @@ namespace SimpleCoverSheet.Templates
             if (exParams != null)
             {
                 int i = 0;
-                string[] sFiles = Directory.GetFiles(CConfiguration.Instance.TemplatesFolder, '*' + STR_TEMPLATEFILES_EXTENSION, SearchOption.TopDirectoryOnly);
+                string[] sFiles = GetTemplateFiles(CConfiguration.Instance.TemplatesFolder);
                 object[][] columnsDataCollection = new object[sFiles.Length][];
                 // One event per file, so the caller can wait for all of them. WaitAll is not used;
                 // on an STA thread it cannot wait on more than one handle.

@@ -19,6 +19,15 @@ namespace SimpleCoverSheet.UserMode
             this.output = PdfOutput;
         }
 
+        // PDFsharp 6 takes images as streams only.
+        private static System.IO.MemoryStream ToPngStream(Image image)
+        {
+            System.IO.MemoryStream stream = new System.IO.MemoryStream();
+            image.Save(stream, System.Drawing.Imaging.ImageFormat.Png);
+            stream.Position = 0;
+            return stream;
+        }
+
      
 
         private void SavePDFPages()
@@ -53,9 +62,13 @@ namespace SimpleCoverSheet.UserMode
 						    using (Bitmap image = new Bitmap(sheetBounds.Width, sheetBounds.Height))
 						    {
 							    binder.CoverSheet.DrawToBitmap(image, sheetBounds);
-							    using (PdfSharp.Drawing.XGraphics xgraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(document.AddPage()))
+							    // The page takes the sheet's size, as the printer's paper does.
+							    PdfSharp.Pdf.PdfPage page = document.AddPage();
+							    page.Width = PdfSharp.Drawing.XUnit.FromPoint(image.Width * 72.0 / image.HorizontalResolution);
+							    page.Height = PdfSharp.Drawing.XUnit.FromPoint(image.Height * 72.0 / image.VerticalResolution);
+							    using (PdfSharp.Drawing.XGraphics xgraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(page))
 							    {
-								    using (PdfSharp.Drawing.XImage ximage = PdfSharp.Drawing.XImage.FromGdiPlusImage(image))
+								    using (PdfSharp.Drawing.XImage ximage = PdfSharp.Drawing.XImage.FromStream(ToPngStream(image)))
 								    {
 									    // Converts pixels to points at 72 per inch. An
 									    // 816-pixel-wide bitmap at 96 dpi becomes 612 points,
@@ -73,20 +86,14 @@ namespace SimpleCoverSheet.UserMode
 					    }
 					    catch { }
                     }
-                    // Without a GUI, the file is saved on this thread. Otherwise it is saved on a
-                    // task and then opened with its associated application.
-                    if (SimpleCoverSheetShared.CommandLine.Instance.HideGUI)
+                    // The file is saved on this thread, before the using block disposes the
+                    // document. Without a GUI that is all; otherwise it is then opened with its
+                    // associated application on a task.
+                    document.Save(this.output);
+                    if (!SimpleCoverSheetShared.CommandLine.Instance.HideGUI)
                     {
-                        //Caller won't get confused as the process immediately exits. We avoid the
-                        //thread pool and process start to speed things up.
-                        document.Save(this.output);
-                    }
-                    else
-                    {
-                        System.Threading.Tasks.Task.Factory.StartNew(() => { 
-                            document.Save(this.output);
-                        })
-                        .ContinueWith(_ => System.Diagnostics.Process.Start(this.output));
+                        string file = this.output;
+                        System.Threading.Tasks.Task.Factory.StartNew(() => System.Diagnostics.Process.Start(file));
                     }
                 }
             }

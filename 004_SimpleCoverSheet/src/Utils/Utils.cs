@@ -248,5 +248,17 @@ namespace SimpleCoverSheet.Utils
 
         #endregion
 
+        /// <summary>The folder that output files go to by default ("" when unset).</summary>
+        public string DefaultOutputFolder
+        {
+            get { return CUGetStringSetting("SimpleCoverSheet2", "Folders", "DefaultOutputFolder", ""); }
+        }
+
+        /// <summary>The folder that input files are taken from by default ("" when unset).</summary>
+        public string DefaultInputFolder
+        {
+            get { return CUGetStringSetting("SimpleCoverSheet2", "Folders", "DefaultInputFolder", ""); }
+        }
+
     }
 }

@@ -27,19 +27,14 @@ namespace SimpleCoverSheet.Designer.Services
 
         private IDesignerHost m_Host = null;
 
-        /// <summary>
-        /// This field, the command table and the global verb collection are not assigned in the
-        /// constructor.
-        /// </summary>
-        private IDictionary<Guid, List<MenuCommand>> m_dicCommandGroups = null;
+        private IDictionary<Guid, List<MenuCommand>> m_dicCommandGroups = new Dictionary<Guid, List<MenuCommand>>();
 
         private IDictionary m_htCommands = null;
 
         /// <summary>
-        /// Maps each menu item to the verb it runs. It stays null unless it is set elsewhere, and
-        /// CreateAndAddLocalVerb adds to it.
+        /// Maps each menu item to the verb it runs; CreateAndAddLocalVerb adds to it.
         /// </summary>
-        private IDictionary m_dicMenuItemVerb = null;
+        private IDictionary m_dicMenuItemVerb = new Hashtable();
 
         private DesignerVerbCollection m_dvcGlobalVerbs = null;
 
@@ -243,13 +238,9 @@ namespace SimpleCoverSheet.Designer.Services
 
         }
 
-        /// <summary>
-        /// Menu items are created as ToolStripMenuItem, which is not a MenuItem, so this cast gives
-        /// null for them.
-        /// </summary>
         private void MenuItemClickHandler(object sender, EventArgs e)
         {
-            MenuItem mi = sender as MenuItem;
+            ToolStripMenuItem mi = sender as ToolStripMenuItem;
             if (mi != null)
             {
                 DesignerVerb verb = m_dicMenuItemVerb[mi] as DesignerVerb;
@@ -302,8 +293,8 @@ namespace SimpleCoverSheet.Designer.Services
 
             // Note that we may have more than one action collection.
             DesignerActionService das = GetService(typeof(DesignerActionService)) as DesignerActionService;
-            // Assumes DesignerActionService is available; a missing service throws here.
-            DesignerActionListCollection CompActionLists = das.GetComponentActions(componentDesigner.Component,
+            // Without the service (Mono has none) the designer's own action lists are used.
+            DesignerActionListCollection CompActionLists = das == null ? componentDesigner.ActionLists : das.GetComponentActions(componentDesigner.Component,
                 ComponentActionsType.All);
 
             for (int nIter = 0; nIter < CompActionLists.Count; nIter++)

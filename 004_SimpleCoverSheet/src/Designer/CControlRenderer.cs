@@ -1,0 +1,45 @@
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace SimpleCoverSheet.Designer
+{
+    /// <summary>
+    /// Renders controls into a Graphics back to front, children included (Mono's DrawToBitmap
+    /// leaves the children out).
+    /// </summary>
+    internal static class CControlRenderer
+    {
+        /// <summary>Paints the parent's background and the siblings below the control, in its coordinates.</summary>
+        internal static void PaintSiblingsBelow(Control control, Graphics g)
+        {
+            Control parent = control.Parent;
+            if (parent == null)
+                return;
+            g.Clear(parent.BackColor);
+            int index = parent.Controls.GetChildIndex(control);
+            for (int i = parent.Controls.Count - 1; i > index; i--)
+            {
+                Control sibling = parent.Controls[i];
+                if (sibling.Visible)
+                    Render(sibling, g, new Point(sibling.Left - control.Left, sibling.Top - control.Top));
+            }
+        }
+
+        internal static void Render(Control control, Graphics g, Point at)
+        {
+            if (control.Width <= 0 || control.Height <= 0)
+                return;
+            using (Bitmap image = new Bitmap(control.Width, control.Height))
+            {
+                control.DrawToBitmap(image, new Rectangle(0, 0, control.Width, control.Height));
+                g.DrawImage(image, at);
+            }
+            for (int i = control.Controls.Count - 1; i >= 0; i--)
+            {
+                Control child = control.Controls[i];
+                if (child.Visible)
+                    Render(child, g, new Point(at.X + child.Left, at.Y + child.Top));
+            }
+        }
+    }
+}
