@@ -465,6 +465,7 @@ Public Class FormMain
     Private Sub tmrServiceHeartbeat_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrServiceHeartbeat.Tick
 
         'Get Service Status
+        RegistryRefresh()
         ServiceStatusUpdate()
 
     End Sub
@@ -773,7 +774,8 @@ Public Class FormMain
 
         ' The image is picked by item index, so it depends on the order the images were added in
         ' Load. The text starts 18 px in: a 2 px margin plus the 16 px image width set on
-        ' ImageList1.
+        ' ImageList1. With no item chosen, e.Index is -1 and there is nothing to draw.
+        If e.Index < 0 Then Exit Sub
         e.Graphics.DrawImage(ImageList1.Images(e.Index), e.Bounds.Left + 2, e.Bounds.Top)
 
         e.Graphics.DrawString(ddlServiceAccount.Items(e.Index).ToString, ddlServiceAccount.Font, System.Drawing.Brushes.Black, New RectangleF(e.Bounds.X + 18, e.Bounds.Y + 2, e.Bounds.Width, e.Bounds.Height))
