@@ -87,12 +87,13 @@ namespace SimpleCoverSheet
                 this.chkIterateOnDataAccess.Checked = (bool)m_htFieldInfo["IterateOnDataAccess"];
                 m_bsBindingSource                = (CBindingSource)m_htFieldInfo["DataSource"];
                 this.txtFormatString.Text        = (string)m_htFieldInfo["FormatString"];
-                // An order of 0 means none has been assigned yet and is replaced by a default
-                // below. The control's Minimum is 1, so 0 could not be shown.
+                // An order of 0 or -1 (a field that did not iterate) means none has been assigned
+                // yet and is replaced by a default below. The control's Minimum is 1, so neither
+                // could be shown.
                 int iterOrder = (int)m_htFieldInfo["IterationOrderValue"];
                 // m_frmParentForm is dereferenced here before the null check on it further down.
                 CCoversheetFieldControl fieldControl = m_frmParentForm.WizardObject as CCoversheetFieldControl;
-                if( iterOrder == 0 )
+                if( iterOrder <= 0 )
                 {
                     iterOrder = 1;
                     // A field already numbered for this binding source keeps 1. Otherwise it takes

@@ -1349,7 +1349,11 @@ namespace SimpleCoverSheet
 			try
 			{
 				cboControls.DataSource = null;
-				cboControls.DisplayMember = "Name";
+				// Mono reads DisplayMember through the first item's type, which fails on the other
+				// component types (a data source before a label), so each item formats its own Name.
+				cboControls.FormattingEnabled = true;
+				cboControls.Format -= cboControls_Format;
+				cboControls.Format += cboControls_Format;
 				cboControls.DataSource = csdCoverSheetDesigner.Components;
 				cboControls.SelectedIndex = -1;
 				// This handler is added on every call without being removed.
@@ -1359,6 +1363,13 @@ namespace SimpleCoverSheet
 			{
 				ExceptionProcessor.Process(new ApplicationException(Localizer.Error_CouldNotInitializeControlsCombo, ex));
 			}
+		}
+
+		private void cboControls_Format(object sender, ListControlConvertEventArgs e)
+		{
+			PropertyDescriptor name = TypeDescriptor.GetProperties(e.ListItem)["Name"];
+			if (name != null)
+				e.Value = Convert.ToString(name.GetValue(e.ListItem));
 		}
 
 		private void cboControls_SelectedIndexChanged(object sender, EventArgs e)
@@ -1714,7 +1725,8 @@ namespace SimpleCoverSheet
 					InitializeCoversheetDesigner();
 					// A designer is created before loading. On failure the sheet is closed and the
 					// form returns to the empty state.
-					result = csdCoverSheetDesigner.LoadFromXMLFile(fileName);
+					result = Path.GetExtension(fileName) == XML_FILE_EXTENSION ? csdCoverSheetDesigner.LoadFromXMLFile(fileName)
+						: csdCoverSheetDesigner.LoadFromBinaryFile(fileName);
 					if (result)
 					{
 						// Design mode is entered first so the designer links its events before the
@@ -1816,16 +1828,16 @@ namespace SimpleCoverSheet
 				// XML, and any other name, including ".XCS", goes to the binary format.
 				if (Path.GetExtension(fileName) == XML_FILE_EXTENSION)
 				{
-					csdCoverSheetDesigner.SaveCoversheetInXMLFormat(fileName);
+					result = csdCoverSheetDesigner.SaveCoversheetInXMLFormat(fileName);
 				}
 				else
 				{
-					csdCoverSheetDesigner.SaveCoversheetInBinaryFormat(fileName);
+					result = csdCoverSheetDesigner.SaveCoversheetInBinaryFormat(fileName);
 				}
 				// The unchanged state is set only after the write succeeds, so a failed save keeps
 				// the sheet marked as changed.
-				SetUnchangedState();
-				result = true;
+				if (result)
+					SetUnchangedState();
 			}
 			catch (Exception e)
 			{

@@ -1408,7 +1408,28 @@ namespace SimpleCoverSheet
         {
             bitmap.SetResolution(this.DpiX, this.DpiY);
             using (Graphics g = Graphics.FromImage(bitmap))
-                SimpleCoverSheet.Designer.CControlRenderer.Render(this, g, targetBounds.Location);
+                DrawControl(this, g, targetBounds.Location);
+        }
+
+        // A control's own Visible flag: Visible reads false for every child of a hidden window (a
+        // /hide run), while a field hidden by its data is hidden by its own flag (Mono's name).
+        private static readonly System.Reflection.PropertyInfo s_piOwnVisible =
+            typeof(Control).GetProperty("VisibleInternal", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
+
+        private static void DrawControl(Control control, Graphics g, Point at)
+        {
+            using (Bitmap image = new Bitmap(control.Width, control.Height))
+            {
+                control.DrawToBitmap(image, new Rectangle(0, 0, control.Width, control.Height));
+                g.DrawImage(image, at);
+            }
+            for (int i = control.Controls.Count - 1; i >= 0; i--)
+            {
+                Control child = control.Controls[i];
+                bool shown = s_piOwnVisible != null ? (bool)s_piOwnVisible.GetValue(child, null) : child.Visible;
+                if (shown && child.Width > 0 && child.Height > 0)
+                    DrawControl(child, g, new Point(at.X + child.Left, at.Y + child.Top));
+            }
         }
 
         public void ReorderIterationNumbers()
@@ -1916,7 +1937,8 @@ namespace SimpleCoverSheet
             }
 
             // Always written, as an empty array when there are no children.
-            info.AddValue("Controls", arrTemp);
+            // As object[]: BinaryFormatter refuses an array whose element type (a UserControl) isn't serializable.
+            info.AddValue("Controls", Array.ConvertAll(arrTemp, c => (object)c));
         }
 
         #endregion
@@ -1933,7 +1955,7 @@ namespace SimpleCoverSheet
             this.SetCoversheetPageSize(this.m_guMeasureUnits, this.PaperSize, m_oriPageOrientation);
 
 
-            CCustomizedUserControl[] arrTemp2 = this.m_siSerializationInfo.GetValue("Controls", typeof(CCustomizedUserControl[])) as CCustomizedUserControl[];
+            CCustomizedUserControl[] arrTemp2 = Array.ConvertAll((object[])this.m_siSerializationInfo.GetValue("Controls", typeof(object[])), c => (CCustomizedUserControl)c);
 
             for (int i = 0; i < arrTemp2.Length; i++)
             {

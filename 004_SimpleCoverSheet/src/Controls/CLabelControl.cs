@@ -541,6 +541,21 @@ namespace SimpleCoverSheet.Controls
             get { return this.m_sDisplayText; }
         }
 
+        /// <summary>
+        /// Leaving the designer (User mode) or joining it changes DesignMode, so the shown text
+        /// switches between the design value and the value.
+        /// </summary>
+        public override ISite Site
+        {
+            get { return base.Site; }
+            set
+            {
+                base.Site = value;
+                if (!this.Disposing && !this.IsDisposed)
+                    this.SetDisplayText();
+            }
+        }
+
         [Category("Appearance")]
         [Browsable(true)]
         [DefaultValue(": ")]

@@ -22,7 +22,19 @@ namespace SimpleCoversheet.Controls
         private string m_sConnectionName;
         private DataTable m_dtData = new DataTable();
 
-        public string Name { get; set; }
+        private string m_sName;
+
+        /// <summary>The name chosen in the wizard; on a sheet it is also the component's site name.</summary>
+        public string Name
+        {
+            get { return m_sName; }
+            set
+            {
+                m_sName = value;
+                if (Site != null && Site.Name != value)
+                    Site.Name = value;
+            }
+        }
 
         public CDataSourceConnection Connection
         {

@@ -18,7 +18,19 @@ namespace SimpleCoversheet.Controls
     [Designer(typeof(SimpleCoversheet.ControlsDesigners.CDatasourceConnectionDesigner))]
     public class CDataSourceConnection : Component, INameableComponent, IXmlSerializable
     {
-        public string Name { get; set; }
+        private string m_sName;
+
+        /// <summary>The name chosen in the wizard; on a sheet it is also the component's site name.</summary>
+        public string Name
+        {
+            get { return m_sName; }
+            set
+            {
+                m_sName = value;
+                if (Site != null && Site.Name != value)
+                    Site.Name = value;
+            }
+        }
         public ESCSDSNType DSNType { get; set; }
         public string DSN { get; set; }
         public string ConnectionString { get; set; }

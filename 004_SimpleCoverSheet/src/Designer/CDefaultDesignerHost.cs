@@ -92,7 +92,13 @@ namespace SimpleCoverSheet.Designer
             if (designer == null)
                 return;
             m_dicDesigners[component] = designer;
+            // Mono's ControlDesigner.Initialize sets the control's Text to its name; a field's
+            // Text is its saved caption, so it is kept.
+            System.Windows.Forms.Control control = component as System.Windows.Forms.Control;
+            string text = control != null ? control.Text : null;
             designer.Initialize(component);
+            if (control != null && control.Text != text)
+                control.Text = text;
             IComponentInitializer initializer = designer as IComponentInitializer;
             if (initializer != null && m_bLoading)
                 initializer.InitializeExistingComponent(null);
@@ -338,7 +344,9 @@ namespace SimpleCoverSheet.Designer
                 string oldName = m_sName;
                 m_sName = value;
                 System.Windows.Forms.Control control = m_Component as System.Windows.Forms.Control;
-                if (control != null)
+                if (m_Component is SimpleCoversheet.Controls.CCustomizedUserControl)
+                    ((SimpleCoversheet.Controls.CCustomizedUserControl)m_Component).Name = value;
+                else if (control != null)
                     control.Name = value;
                 CComponentChangeService changes = m_Host.GetService(typeof(IComponentChangeService)) as CComponentChangeService;
                 if (oldName != null && changes != null)

@@ -301,8 +301,9 @@ namespace SimpleCoverSheet.Designer
         /// Load coversheet component from from binary file
         /// </summary>
         /// <param name="fileName">File to load</param>
-        public void LoadFromBinaryFile(string fileName)
+        public bool LoadFromBinaryFile(string fileName)
         {
+            bool blnValidCoversheet = false;
             if (string.IsNullOrEmpty(fileName))
                 throw new ArgumentNullException(Localizer.EmptyFileName);
             if (this.CoverSheet != null)
@@ -314,6 +315,8 @@ namespace SimpleCoverSheet.Designer
                 {
                     BinaryFormatter bf = new BinaryFormatter();
                     object tmp = bf.Deserialize(fs);
+                    SetCoversheetData((CCoversheet)tmp);
+                    blnValidCoversheet = true;
                 }
             }
             catch (Exception ex)
@@ -321,6 +324,7 @@ namespace SimpleCoverSheet.Designer
                 ExceptionProcessor.Process(
                     new ApplicationException(string.Format(Localizer.Error_CouldNotOpenFile, fileName), ex));
             }
+            return blnValidCoversheet;
         }
 
         /// <summary>

@@ -369,6 +369,7 @@ namespace SimpleCoverSheet.Forms
       resources.ApplyResources(this.btnSysInfo, "btnSysInfo");
       this.btnSysInfo.Name = "btnSysInfo";
       this.btnSysInfo.UseVisualStyleBackColor = true;
+      this.btnSysInfo.Click += new System.EventHandler(this.btnSysInfo_Click);
       // 
       // frmAbout
       // 

@@ -9,7 +9,8 @@ namespace SimpleCoverSheet.Forms
     /// <summary>
     /// The design password of a sheet. When the sheet has a password and isn't logged in, the
     /// password must be entered to go on (OK logs the sheet in). Otherwise a new password is
-    /// entered twice; an empty one removes the password.
+    /// entered twice; an empty one removes the password. Setting one doesn't log the sheet in,
+    /// so switching back to Design mode asks for it.
     /// </summary>
     public class frmDesignPassword : Form
     {
@@ -76,7 +77,6 @@ namespace SimpleCoverSheet.Forms
                     return;
                 }
                 m_csCoversheet.Password = txtPassword.Text;
-                m_csCoversheet.LoggedIn = true;
             }
             DialogResult = DialogResult.OK;
         }

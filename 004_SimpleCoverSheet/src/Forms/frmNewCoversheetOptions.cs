@@ -140,7 +140,7 @@ namespace SimpleCoverSheet.Forms
                 string folder = CConfiguration.Instance.TemplatesFolder;
                 if (string.IsNullOrEmpty(folder) || !Directory.Exists(folder))
                     return;
-                foreach (string file in Directory.GetFiles(folder, "*" + CTemplateFolderProcessor.STR_TEMPLATEFILES_EXTENSION))
+                foreach (string file in CTemplateFolderProcessor.GetTemplateFiles(folder))
                 {
                     CCoversheetTemplate template = CCoversheetTemplate.LoadTemplate(file);
                     if (template != null)

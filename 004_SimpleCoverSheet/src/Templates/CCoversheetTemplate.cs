@@ -228,9 +228,13 @@ namespace SimpleCoverSheet.Templates
                     parent = element;
                 }
             }
-            if (parent == null)
+            foreach (CTemplateElement element in ungroupedCollection)
             {
-                throw new ArgumentException("ungroupedCollection");
+                // Only siblings are grouped, so nothing moves when one of them is elsewhere.
+                if (parent == null || !parent.ChildElements.Contains(element))
+                {
+                    throw new ArgumentException("ungroupedCollection");
+                }
             }
 
             string sGroupName = "ConfigurationGroup";
@@ -238,13 +242,10 @@ namespace SimpleCoverSheet.Templates
             {
                 sGroupName = "ConfigurationGroup" + i.ToString();
             }
-            CTemplateElement group = new CTemplateElement(sGroupName, parent.ChildElements.Count + 1);
+            CTemplateElement group = new CTemplateElement(sGroupName, 0);
             foreach (CTemplateElement element in new List<CTemplateElement>(ungroupedCollection))
             {
-                if (!parent.ChildElements.Remove(element))
-                {
-                    throw new NotSupportedException();
-                }
+                parent.ChildElements.Remove(element);
                 element.ConfigurationOrder = group.ChildElements.Count + 1;
                 group.ChildElements.Add(element);
             }

@@ -113,7 +113,9 @@ namespace SimpleCoverSheet.UserMode
                                 m_curPage = printDlg.PrinterSettings.FromPage;
                                 break;
                             case PrintRange.AllPages:
-                                m_curPage = 1;
+                                // The free edition prints the one sheet on screen, as its
+                                // message says; otherwise all pages from the first.
+                                m_curPage = License.IsFreeware ? m_binder.Position + 1 : 1;
                                 break;
                             case PrintRange.CurrentPage:
                                 m_curPage = m_binder.Position + 1; //BindingSource is zero based, coversheet pages start with 1

@@ -224,7 +224,6 @@ namespace SimpleCoverSheet.UserMode
 									if (CommandLine.Instance.GetUserFields.Count > 0 && count < CommandLine.Instance.GetUserFields.Count)
 									{
 										fieldControl.Value = CommandLine.Instance.GetUserFields[count];
-										ctrl.Text = CommandLine.Instance.GetUserFields[count];
 									}
 									else
 									{

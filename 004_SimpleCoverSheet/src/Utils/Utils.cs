@@ -39,9 +39,14 @@ namespace SimpleCoverSheet.Utils
                 if ((!property.Attributes.Contains(ignorable) && property.Attributes.Contains(browsable)) 
                     || property.Attributes.Contains(includable))
                 {
-                    property.GetValue(objectToSerialize);
+                    object value = property.GetValue(objectToSerialize);
+                    // Only what can be set back and written: no read-only collections (DataBindings),
+                    // no value the formatter refuses (Mono's Cursor throws in its GetObjectData).
+                    PropertyInfo pi = objectToSerialize.GetType().GetProperty(property.Name, property.PropertyType);
+                    if (pi == null || pi.GetSetMethod(true) == null || !CanWrite(value))
+                        continue;
                     // Hashtable.Add throws if the same property name is added twice.
-                    propertiesTable.Add(property.Name, property.GetValue(objectToSerialize));
+                    propertiesTable.Add(property.Name, value);
                 }
             }
 
@@ -62,6 +67,21 @@ namespace SimpleCoverSheet.Utils
             info.AddValue("ItemsCount", propertiesTable.Count);
             info.AddValue("Keys", Keys);
             info.AddValue("Values", Values);
+        }
+
+        private static bool CanWrite(object value)
+        {
+            if (value == null)
+                return true;
+            try
+            {
+                new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(System.IO.Stream.Null, value);
+                return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
         }
 
         /// <summary>

@@ -131,6 +131,8 @@ namespace SimpleCoverSheet.UserMode.Controls
             m_lblCaption.Height = 18;
             m_cboValue.Dock = DockStyle.Top;
             m_cboValue.FillType = field.FillType;
+            // Starts from the field's value (a command-line value), which the binding then keeps.
+            m_cboValue.Text = field.Value ?? String.Empty;
             m_cboValue.TextChanged += (s, e) => OnValueChanged(EventArgs.Empty);
             Controls.Add(m_cboValue);
             Controls.Add(m_lblCaption);
