@@ -1004,8 +1004,9 @@ namespace SimpleCoverSheet
 				CUserModePanel panel = new CUserModePanel(showResetBinding);
 				panel.Dock = DockStyle.Fill;
 				// The panel replaces whatever is in the navigation area. The binder is built last,
-				// against the sorted controls.
-				this.pnlNavigation.Controls.Clear();
+				// against the sorted controls. The panel it replaces is disposed here, on the UI thread.
+				while (this.pnlNavigation.Controls.Count > 0)
+					this.pnlNavigation.Controls[0].Dispose();
 				this.pnlNavigation.Controls.Add(panel);
 				CCoversheet coversheet = csdCoverSheetDesigner.CoverSheet;
 				coversheet.SortControls();
@@ -1026,7 +1027,7 @@ namespace SimpleCoverSheet
 			if (this.pnlNavigation.Controls.Count == 1
 					&& this.pnlNavigation.Controls[0] is CUserModePanel)
 			{
-				this.pnlNavigation.Controls.Clear();
+				this.pnlNavigation.Controls[0].Dispose();
 				if (m_userBinder != null)
 				{
 					m_userBinder.Close();

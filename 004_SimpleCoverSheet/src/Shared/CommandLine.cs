@@ -10,7 +10,8 @@ namespace SimpleCoverSheetShared
     /// The one argument that is not a switch names the cover sheet to open. /print prints all sheets
     /// when the form opens; /pdf:&lt;file&gt; writes them to that PDF file instead (it implies /print);
     /// /hide runs without showing the window (with /print or /pdf, otherwise it just exits);
-    /// each /field:&lt;value&gt; fills the next user field, in the order of the sheet's fields;
+    /// the n-th /field:&lt;value&gt; fills the n-th of the sheet's fields from the top, counting every
+    /// field (a value at the place of a field the user does not fill is ignored);
     /// /groupby:&lt;column&gt; joins further data sources to the first on that column.
     /// Switches start with / or - and are not case-sensitive; /verbose belongs to Diag.
     /// </summary>
