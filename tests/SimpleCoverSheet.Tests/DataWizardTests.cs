@@ -6,8 +6,6 @@ using System.ComponentModel.Design;
 using System.Drawing.Design;
 using System.IO;
 using System.Linq;
-using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
 using SimpleCoverSheet;
 using SimpleCoverSheet.Designer.Services;
@@ -53,11 +51,10 @@ static class SheetDb
 class SheetScript
 {
     public readonly List<string> Messages = new List<string>();
-    readonly Queue<Action<MainForm>> m_Steps = new Queue<Action<MainForm>>();
+    readonly StepPlayer m_Player = new StepPlayer();
     readonly Func<Form, bool> m_Dialogs;
     MainForm m_Form;
-    bool m_bStepRunning, m_bClosing;
-    Exception m_Failure;
+    bool m_bClosing;
 
     public SheetScript(Func<Form, bool> dialogs)
     {
@@ -66,46 +63,19 @@ class SheetScript
 
     public SheetScript Step(Action<MainForm> step)
     {
-        m_Steps.Enqueue(step);
+        m_Player.Add(step);
         return this;
     }
 
     public void Run()
     {
-        Thread thread = new Thread(() =>
-        {
-            using (var timer = new System.Windows.Forms.Timer { Interval = 150 })
-            {
-                timer.Tick += (s, e) => Tick(timer);
-                timer.Start();
-                try { typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] }); }
-                catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-            }
-        });
-        thread.SetApartmentState(ApartmentState.STA);
-        thread.Start();
-        Assert.True(thread.Join(TimeSpan.FromSeconds(120)), "the program did not finish the script in time");
-        if (m_Failure != null) throw new Exception("failed on the UI thread", m_Failure);
+        TestHost.RunOnStaThread(() => TestHost.StartLikeProgramMain(), Tick, 150, 120, "the program did not finish the script in time", () => m_Player.Failure);
     }
 
     /// <summary>Shows a dialog outside the program's main form, answering it the same way.</summary>
     public static void Modal(Func<Form, bool> dialogs, Action show)
     {
-        Exception failure = null;
-        Thread thread = new Thread(() =>
-        {
-            using (var timer = new System.Windows.Forms.Timer { Interval = 150 })
-            {
-                timer.Tick += (s, e) => Application.OpenForms.Cast<Form>().Where(f => f.Visible).Any(dialogs);
-                timer.Start();
-                try { show(); }
-                catch (Exception ex) { failure = ex; }
-            }
-        });
-        thread.SetApartmentState(ApartmentState.STA);
-        thread.Start();
-        Assert.True(thread.Join(TimeSpan.FromSeconds(60)), "the dialog was not closed in time");
-        if (failure != null) throw new Exception("failed on the UI thread", failure);
+        TestHost.RunOnStaThread(show, timer => Application.OpenForms.Cast<Form>().Where(f => f.Visible).Any(dialogs), 150, 60, "the dialog was not closed in time");
     }
 
     void Tick(System.Windows.Forms.Timer timer)
@@ -115,64 +85,20 @@ class SheetScript
         if (box != null)
         {
             if (!m_bClosing)
-                Messages.Add(string.Join(" | ", box.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)
-                    .Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(box) as string)));
+                Messages.Add(TestHost.MessageText(box, leaveOutNulls: false));
             box.Close();
             return;
         }
         if (open.Any(m_Dialogs))
             return;
-        if (m_bStepRunning)
+        if (m_Player.StepRunning)
             return;
         m_Form = m_Form ?? Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible);
         if (m_Form == null)
             return;
-        if (m_Steps.Count == 0)
-        {
-            timer.Stop();
+        if (m_Player.AllPlayed)
             m_bClosing = true;
-            typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(m_Form, false);
-            m_Form.Close();
-            return;
-        }
-        Action<MainForm> step = m_Steps.Dequeue();
-        m_bStepRunning = true;
-        // Posted, so a modal dialog the step opens runs while this timer keeps ticking.
-        m_Form.BeginInvoke(new Action(() =>
-        {
-            try { step(m_Form); }
-            catch (Exception ex) { m_Failure = m_Failure ?? ex; m_Steps.Clear(); }
-            finally { m_bStepRunning = false; }
-        }));
-    }
-}
-
-/// <summary>The program's non-public members the tests reach, by name.</summary>
-static class P
-{
-    public static object Get(object obj, string name)
-    {
-        for (Type t = obj.GetType(); t != null; t = t.BaseType)
-        {
-            FieldInfo f = t.GetField(name, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public);
-            if (f != null) return f.GetValue(obj);
-        }
-        throw new MissingMemberException(obj.GetType().Name, name);
-    }
-
-    public static void Call(object obj, string name)
-    {
-        for (Type t = obj.GetType(); t != null; t = t.BaseType)
-        {
-            MethodInfo m = t.GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(object), typeof(EventArgs) }, null);
-            if (m != null) { m.Invoke(obj, new object[] { obj, EventArgs.Empty }); return; }
-        }
-        throw new MissingMemberException(obj.GetType().Name, name);
-    }
-
-    public static T Service<T>(MainForm form) where T : class
-    {
-        return form.CsdCoverSheetDesigner.GetService(typeof(T)) as T;
+        m_Player.PlayNext(timer, m_Form);
     }
 }
 
@@ -196,13 +122,8 @@ class WizardAnswers
 
     public bool Answer(Form dialog)
     {
-        var options = dialog as frmNewCoversheetOptions;
-        if (options != null)
-        {
-            options.rbBlank.Checked = true;
-            options.btnOk.PerformClick();
+        if (TestHost.AnswerNewSheetDialog(dialog))
             return true;
-        }
         var wizard = dialog as frmWizardBase;
         if (wizard == null)
             return false;
@@ -233,7 +154,7 @@ class WizardAnswers
                     if (m_Pages.TryGetValue(t.Name, out fill))
                         fill(page);
                 }
-                P.Call(wizard, "btnNext_Click");
+                TestHost.Click(wizard, "btnNext_Click");
             }
             // Recorded here: unhandled on the UI thread, Mono would end the program.
             catch (Exception ex) { PagesSeen.Add("error: " + (ex.InnerException ?? ex).Message); }
@@ -248,7 +169,7 @@ public class DataWizardTests
 {
     static IDataSourceProviderService Data(MainForm f)
     {
-        return P.Service<IDataSourceProviderService>(f);
+        return TestHost.Service<IDataSourceProviderService>(f);
     }
 
     [Fact]
@@ -259,7 +180,7 @@ public class DataWizardTests
         CDataSourceConnection[] listed = null;
         var answers = ConnectionAnswers();
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => added = Data(f).InvokeAddNewDataConnection(f, FormStartPosition.CenterParent))
             .Step(f => listed = Data(f).GetConnectionsList());
         script.Run();
@@ -285,7 +206,7 @@ public class DataWizardTests
                 page.txtCustom.Text = "Driver=NoSuchDriver;Database=/nonexistent.db";
             });
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => added = Data(f).InvokeAddNewDataConnection(f, FormStartPosition.CenterParent));
         script.Run();
 
@@ -323,7 +244,7 @@ public class DataWizardTests
             })
             .On("CWizardPage14", p => ((CWizardPage14)p).txtName.Text = "PeopleSource");
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => Data(f).InvokeAddNewDataConnection(f, FormStartPosition.CenterParent))
             .Step(f =>
             {
@@ -347,7 +268,7 @@ public class DataWizardTests
     /// <summary>Draws a new field of the given type on the sheet, as the toolbox and the mouse do.</summary>
     static void Draw(MainForm f, Type fieldType)
     {
-        var toolbox = P.Service<IToolboxService>(f);
+        var toolbox = TestHost.Service<IToolboxService>(f);
         toolbox.SetSelectedToolboxItem(toolbox.GetToolboxItems().Cast<ToolboxItem>().First(i => i.TypeName == fieldType.FullName));
         f.CsdCoverSheetDesigner.CreateNewComponent(new Rectangle(20, 20, 200, 40));
     }
@@ -365,20 +286,20 @@ public class DataWizardTests
                 page.grdTableColumns.Columns["City"].Selected = true;
             })
             .On("CWizardPage14", p => ((CWizardPage14)p).txtName.Text = "PeopleSource")
-            .On("CWizardPage2", p => ((RadioButton)P.Get(p, kindButton)).Checked = true)
-            .On("CWizardPage5", p => ((RadioButton)P.Get(p, kindButton)).Checked = true)
+            .On("CWizardPage2", p => ((RadioButton)TestHost.GetField(p, kindButton)).Checked = true)
+            .On("CWizardPage5", p => ((RadioButton)TestHost.GetField(p, kindButton)).Checked = true)
             .On("CWizardPage8", p =>
             {
-                ((ComboBox)P.Get(p, "cboDataSources")).SelectedIndex = 0;
-                ((ComboBox)P.Get(p, "cboDisplayMember")).SelectedItem = column == null ? "Name" : column();
+                ((ComboBox)TestHost.GetField(p, "cboDataSources")).SelectedIndex = 0;
+                ((ComboBox)TestHost.GetField(p, "cboDisplayMember")).SelectedItem = column == null ? "Name" : column();
             })
-            .On("CWizardPage3Base", p => { ((CWizardPage3Base)p).txtP3Name.Text = "Field"; ((TextBox)P.Get(p, "txtText")).Text = "Caption"; })
-            .On("CWizardPage6Base", p => { ((CWizardPage6Base)p).txtP6Name.Text = "Field"; ((TextBox)P.Get(p, "txtText")).Text = "Caption"; })
+            .On("CWizardPage3Base", p => { ((CWizardPage3Base)p).txtP3Name.Text = "Field"; ((TextBox)TestHost.GetField(p, "txtText")).Text = "Caption"; })
+            .On("CWizardPage6Base", p => { ((CWizardPage6Base)p).txtP6Name.Text = "Field"; ((TextBox)TestHost.GetField(p, "txtText")).Text = "Caption"; })
             .On("CWizardPage3_UserInput", p => ((CWizardPage3_UserInput)p).txtP3Template.Text = "Your name")
             .On("CWizardPage6_UserInput", p => ((CWizardPage6_UserInput)p).txtP6Template.Text = "Your name")
-            .On("CWizardPage6_Static", p => ((TextBox)P.Get(p, "txtValue")).Text = "12345")
+            .On("CWizardPage6_Static", p => ((TextBox)TestHost.GetField(p, "txtValue")).Text = "12345")
             .On("CWizardPage4Base", p => ((CWizardPage4Base)p).txtP4File.Text = textFile)
-            .On("CWizardPage7Base", p => ((TextBox)P.Get(p, "txtP7TextFileName")).Text = textFile);
+            .On("CWizardPage7Base", p => ((TextBox)TestHost.GetField(p, "txtP7TextFileName")).Text = textFile);
     }
 
     [Theory]
@@ -403,7 +324,7 @@ public class DataWizardTests
         CCoversheetFieldControl inserted = null;
         var answers = ItemAnswers(kindButton, textFile);
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => Data(f).InvokeAddNewDataConnection(f, FormStartPosition.CenterParent))
             .Step(f => Data(f).InvokeAddNewDataSource(f, FormStartPosition.CenterParent).LoadData())
             .Step(f => Draw(f, fieldType))
@@ -432,7 +353,7 @@ public class DataWizardTests
         DialogResult edited = DialogResult.None;
         var answers = ItemAnswers("rbP5PopDB", null, () => column);
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => Data(f).InvokeAddNewDataConnection(f, FormStartPosition.CenterParent))
             .Step(f => Data(f).InvokeAddNewDataSource(f, FormStartPosition.CenterParent).LoadData())
             .Step(f => Draw(f, typeof(CBarcodeControl)))
@@ -462,7 +383,7 @@ public class DataWizardTests
         DialogResult result = DialogResult.None;
         var answers = new WizardAnswers().On("CLabelTextPage", p =>
         {
-            var text = (TextBox)P.Get(p, "txtText");
+            var text = (TextBox)TestHost.GetField(p, "txtText");
             shown = text.Text;
             text.Text = "World";
         });
@@ -481,18 +402,18 @@ public class DataWizardTests
         var answers = ItemAnswers("rbP2PopDB", null)
             .On("CWizardPage8", p =>
             {
-                P.Call(p, "btnAddDataSource_Click");
-                ((ComboBox)P.Get(p, "cboDisplayMember")).SelectedItem = "Name";
+                TestHost.Click(p, "btnAddDataSource_Click");
+                ((ComboBox)TestHost.GetField(p, "cboDisplayMember")).SelectedItem = "Name";
             })
             .On("CWizardPage9", p =>
             {
                 var page = (CWizardPage9)p;
-                P.Call(p, "btnP9AddConnection_Click");
+                TestHost.Click(p, "btnP9AddConnection_Click");
                 page.cboTableNames.SelectedItem = "People";
                 page.grdTableColumns.Columns["Name"].Selected = true;
             });
         var script = new SheetScript(answers.Answer);
-        script.Step(f => P.Call(f, "tsmiNew_Click"))
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f => Draw(f, typeof(CLabelControl)))
             .Step(f =>
             {

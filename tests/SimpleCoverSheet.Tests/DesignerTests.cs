@@ -7,7 +7,6 @@ using System.Drawing;
 using System.Drawing.Design;
 using System.Linq;
 using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
 using SimpleCoverSheet;
 using SimpleCoverSheet.Designer;
@@ -28,34 +27,19 @@ class ProgramScript
 {
     public readonly List<string> Errors = new List<string>();
     public readonly List<string> DialogsSeen = new List<string>();
-    readonly Queue<Action<MainForm>> m_Steps = new Queue<Action<MainForm>>();
+    readonly StepPlayer m_Player = new StepPlayer();
     public Func<Form, bool> Dialogs = f => false;
     public MainForm Form;
-    bool m_bStepRunning;
-    Exception m_Failure;
 
     public ProgramScript Step(Action<MainForm> step)
     {
-        m_Steps.Enqueue(step);
+        m_Player.Add(step);
         return this;
     }
 
     public void Run()
     {
-        Thread thread = new Thread(() =>
-        {
-            using (var timer = new System.Windows.Forms.Timer { Interval = 150 })
-            {
-                timer.Tick += (s, e) => Tick(timer);
-                timer.Start();
-                try { typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] }); }
-                catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-            }
-        });
-        thread.SetApartmentState(ApartmentState.STA);
-        thread.Start();
-        Assert.True(thread.Join(TimeSpan.FromSeconds(90)), "the program did not finish the script in time");
-        if (m_Failure != null) throw new Exception("failed on the UI thread", m_Failure);
+        TestHost.RunOnStaThread(() => TestHost.StartLikeProgramMain(), Tick, 150, 90, "the program did not finish the script in time", () => m_Player.Failure);
         Assert.Empty(Errors);
     }
 
@@ -68,91 +52,34 @@ class ProgramScript
             DialogsSeen.Add(open.GetType().Name);
             if (open.GetType().Name == "MessageBoxForm")
             {
-                Errors.Add(string.Join(" | ", open.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)
-                    .Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(open) as string)));
+                Errors.Add(TestHost.MessageText(open, leaveOutNulls: false));
                 open.Close();
                 return;
             }
             if (Dialogs(open))
                 return;
         }
-        if (m_bStepRunning)
+        if (m_Player.StepRunning)
             return;
         Form = Form ?? Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible);
         if (Form == null)
             return;
-        if (m_Steps.Count == 0)
-        {
-            timer.Stop();
-            typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(Form, false);
-            Form.Close();
-            return;
-        }
-        Action<MainForm> step = m_Steps.Dequeue();
-        m_bStepRunning = true;
-        // Posted, so a modal dialog the step opens runs while this timer keeps ticking.
-        Form.BeginInvoke(new Action(() =>
-        {
-            try { step(Form); }
-            catch (Exception ex) { m_Failure = m_Failure ?? ex; m_Steps.Clear(); }
-            finally { m_bStepRunning = false; }
-        }));
+        m_Player.PlayNext(timer, Form);
     }
 }
 
-/// <summary>The program's own members the tests reach, by name.</summary>
+/// <summary>The program's designer the tests reach.</summary>
 static class P
 {
-    public static object Get(object obj, string name)
-    {
-        for (Type t = obj.GetType(); t != null; t = t.BaseType)
-        {
-            FieldInfo f = t.GetField(name, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public);
-            if (f != null) return f.GetValue(obj);
-        }
-        throw new MissingMemberException(obj.GetType().Name, name);
-    }
-
-    public static object Call(object obj, string name, params object[] args)
-    {
-        for (Type t = obj.GetType(); t != null; t = t.BaseType)
-        {
-            MethodInfo m = t.GetMethods(BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)
-                .FirstOrDefault(x => x.Name == name && x.GetParameters().Length == args.Length);
-            if (m != null) return m.Invoke(obj, args);
-        }
-        throw new MissingMemberException(obj.GetType().Name, name);
-    }
-
-    public static void Click(MainForm form, string handler)
-    {
-        Call(form, handler, form, EventArgs.Empty);
-    }
-
     public static CDesignerHostControl Designer(MainForm form)
     {
         return form.CsdCoverSheetDesigner;
-    }
-
-    public static T Service<T>(MainForm form) where T : class
-    {
-        return form.CsdCoverSheetDesigner.GetService(typeof(T)) as T;
     }
 }
 
 [Collection("windows")]
 public class DesignerTests
 {
-    /// <summary>Answers File > New with a blank A4 sheet in millimetres.</summary>
-    static bool NewSheetDialog(Form dialog)
-    {
-        var options = dialog as frmNewCoversheetOptions;
-        if (options == null) return false;
-        options.rbBlank.Checked = true;
-        options.btnOk.PerformClick();
-        return true;
-    }
-
     [Fact]
     public void FileNew_BlankA4Sheet_OpensInDesignModeWithToolboxRulersAndAVisibleSheet()
     {
@@ -160,14 +87,14 @@ public class DesignerTests
         string[] toolboxItems = null;
         Color underOverlay = Color.Empty;
         bool designMode = false;
-        var script = new ProgramScript { Dialogs = NewSheetDialog };
-        script.Step(f => P.Click(f, "tsmiNew_Click"))
+        var script = new ProgramScript { Dialogs = TestHost.AnswerNewSheetDialog };
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
             .Step(f =>
             {
                 sheet = P.Designer(f).CoverSheet;
                 designMode = sheet.Site != null && sheet.Site.DesignMode;
-                toolboxItems = P.Service<IToolboxService>(f).GetToolboxItems().Cast<ToolboxItem>().Select(i => i.TypeName).ToArray();
-                var overlay = (Control)P.Service<ISelectionUIOverlayService>(f);
+                toolboxItems = TestHost.Service<IToolboxService>(f).GetToolboxItems().Cast<ToolboxItem>().Select(i => i.TypeName).ToArray();
+                var overlay = (Control)TestHost.Service<ISelectionUIOverlayService>(f);
                 using (var image = new Bitmap(overlay.Width, overlay.Height))
                 {
                     overlay.DrawToBitmap(image, new Rectangle(Point.Empty, overlay.Size));
@@ -187,7 +114,7 @@ public class DesignerTests
     /// <summary>Presses the left button at the first screen point on the overlay and moves through the rest.</summary>
     static void Drag(MainForm f, params Point[] screenPath)
     {
-        var overlay = (Control)P.Service<ISelectionUIOverlayService>(f);
+        var overlay = (Control)TestHost.Service<ISelectionUIOverlayService>(f);
         var path = new Queue<Point>(screenPath.Skip(1));
         Point last = screenPath[0];
         CDesignerInput.MouseButtons = () => path.Count > 0 ? MouseButtons.Left : MouseButtons.None;
@@ -195,7 +122,7 @@ public class DesignerTests
         try
         {
             Point client = overlay.PointToClient(screenPath[0]);
-            P.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Left, 1, client.X, client.Y, 0));
+            TestHost.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Left, 1, client.X, client.Y, 0));
         }
         finally
         {
@@ -212,20 +139,20 @@ public class DesignerTests
     /// <summary>Places a label on the sheet through the host, as a pasted or loaded one arrives.</summary>
     static Control AddLabel(MainForm f, Rectangle bounds)
     {
-        var control = (Control)P.Service<IDesignerHost>(f).CreateComponent(typeof(CLabelControl));
+        var control = (Control)TestHost.Service<IDesignerHost>(f).CreateComponent(typeof(CLabelControl));
         control.Bounds = bounds;
         return control;
     }
 
     static object[] Selected(MainForm f)
     {
-        return P.Service<ISelectionService>(f).GetSelectedComponents().Cast<object>().ToArray();
+        return TestHost.Service<ISelectionService>(f).GetSelectedComponents().Cast<object>().ToArray();
     }
 
     static ProgramScript NewSheet()
     {
-        var script = new ProgramScript { Dialogs = NewSheetDialog };
-        return script.Step(f => P.Click(f, "tsmiNew_Click"));
+        var script = new ProgramScript { Dialogs = TestHost.AnswerNewSheetDialog };
+        return script.Step(f => TestHost.Click(f, "tsmiNew_Click"));
     }
 
     [Theory]
@@ -240,7 +167,7 @@ public class DesignerTests
         var script = NewSheet();
         script.Dialogs = d =>
         {
-            if (NewSheetDialog(d)) return true;
+            if (TestHost.AnswerNewSheetDialog(d)) return true;
             if (d.GetType().Name != "frmAddItemWizard") return false;
             wizardReached = true;
             d.DialogResult = DialogResult.OK;
@@ -248,14 +175,14 @@ public class DesignerTests
         };
         script.Step(f =>
         {
-            P.Service<IComponentChangeService>(f).ComponentAdded += (s, e) => added.Add(e.Component);
+            TestHost.Service<IComponentChangeService>(f).ComponentAdded += (s, e) => added.Add(e.Component);
             if (how == "toolbox")
             {
-                var toolbox = (Control)P.Get(P.Designer(f), "tbxToolbox");
+                var toolbox = (Control)TestHost.GetField(P.Designer(f), "tbxToolbox");
                 toolbox.Controls.OfType<CheckBox>().Single(c => ((ToolboxItem)c.Tag).TypeName == fieldType.FullName).Checked = true;
             }
             else
-                P.Click(f, how);
+                TestHost.Click(f, how);
             armed = P.Designer(f).ControlAddingState;
             try
             {
@@ -323,10 +250,10 @@ public class DesignerTests
             moved = a.Bounds;
             Drag(f, OnSheet(f, moved.Right - 1, moved.Bottom - 1), OnSheet(f, moved.Right + 60, moved.Bottom + 30));
             resized = a.Bounds;
-            var overlay = (ISelectionUIOverlayService)P.Service<ISelectionUIOverlayService>(f);
-            P.Call(P.Designer(f), "svcUISelectionSevice_KeyDown", overlay, new KeyEventArgs(Keys.Right));
+            var overlay = (ISelectionUIOverlayService)TestHost.Service<ISelectionUIOverlayService>(f);
+            TestHost.Call(P.Designer(f), "svcUISelectionSevice_KeyDown", overlay, new KeyEventArgs(Keys.Right));
             nudged = a.Bounds;
-            ((ToolStripMenuItem)P.Get(f, "tsmiDelete")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiDelete")).PerformClick();
             deleted = a.IsDisposed && !P.Designer(f).CoverSheet.Controls.Contains(a);
         }).Run();
 
@@ -340,7 +267,7 @@ public class DesignerTests
 
     static void Select(MainForm f, params Control[] controls)
     {
-        P.Service<ISelectionService>(f).SetSelectedComponents(controls, SelectionTypes.Replace);
+        TestHost.Service<ISelectionService>(f).SetSelectedComponents(controls, SelectionTypes.Replace);
     }
 
     [Fact]
@@ -352,13 +279,13 @@ public class DesignerTests
             Control a = AddLabel(f, new Rectangle(40, 40, 100, 30));
             Func<string[]> names = () => P.Designer(f).CoverSheet.Controls.Cast<Control>().Select(c => c.Name).OrderBy(n => n).ToArray();
             Select(f, a);
-            ((ToolStripMenuItem)P.Get(f, "tsmiCopyToolStripMenuItem")).PerformClick();
-            ((ToolStripMenuItem)P.Get(f, "tsmiPasteToolStripMenuItem")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiCopyToolStripMenuItem")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiPasteToolStripMenuItem")).PerformClick();
             afterCopyPaste = names();
             Select(f, a);
-            ((ToolStripMenuItem)P.Get(f, "tsmiCutToolStripMenuItem")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiCutToolStripMenuItem")).PerformClick();
             afterCut = names();
-            ((ToolStripMenuItem)P.Get(f, "tsmiPasteToolStripMenuItem")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiPasteToolStripMenuItem")).PerformClick();
             afterCutPaste = names();
         }).Run();
 
@@ -380,16 +307,16 @@ public class DesignerTests
             Control a = AddLabel(f, new Rectangle(40, 40, 100, 30));
             Control b = AddLabel(f, new Rectangle(160, 120, 100, 30));
             Select(f, b);
-            alignEnabledForOne = ((ToolStripButton)P.Get(f, "tbtnAlignLeft")).Enabled;
-            P.Click(f, "tbtnSendToBack_Click");
+            alignEnabledForOne = ((ToolStripButton)TestHost.GetField(f, "tbtnAlignLeft")).Enabled;
+            TestHost.Click(f, "tbtnSendToBack_Click");
             backIndex = sheet.Controls.GetChildIndex(b);
-            P.Click(f, "tbtnBringToFront_Click");
+            TestHost.Click(f, "tbtnBringToFront_Click");
             frontIndex = sheet.Controls.GetChildIndex(b);
-            P.Click(f, "tbtnAlignHorizontal_Click");
+            TestHost.Click(f, "tbtnAlignHorizontal_Click");
             centreGap = Math.Abs(b.Left - (sheet.Width - b.Width) / 2);
             Select(f, a, b);
-            alignEnabledForTwo = ((ToolStripButton)P.Get(f, "tbtnAlignLeft")).Enabled;
-            P.Click(f, "tbtnAlignLeft_Click");
+            alignEnabledForTwo = ((ToolStripButton)TestHost.GetField(f, "tbtnAlignLeft")).Enabled;
+            TestHost.Click(f, "tbtnAlignLeft_Click");
             leftA = a.Left;
             leftB = b.Left;
         }).Run();
@@ -414,9 +341,9 @@ public class DesignerTests
             AddLabel(f, new Rectangle(40, 40, 100, 30));
             b = AddLabel(f, new Rectangle(40, 120, 100, 30));
             Select(f);
-            var combo = (ComboBox)P.Get(f, "cboControls");
+            var combo = (ComboBox)TestHost.GetField(f, "cboControls");
             combo.SelectedItem = b;
-            var grid = (PropertyGrid)P.Get(f, "pgProperties");
+            var grid = (PropertyGrid)TestHost.GetField(f, "pgProperties");
             gridObject = grid.SelectedObject;
             GridItem root = grid.SelectedGridItem;
             while (root.Parent != null) root = root.Parent;
@@ -426,7 +353,7 @@ public class DesignerTests
             object[] args = { "Customer", null };
             textItem.GetType().GetMethod("SetValue", new[] { typeof(object), typeof(string).MakeByRefType() }).Invoke(textItem, args);
             text = b.Text;
-            saveEnabled = ((ToolStripMenuItem)P.Get(f, "tsmiSave")).Enabled;
+            saveEnabled = ((ToolStripMenuItem)TestHost.GetField(f, "tsmiSave")).Enabled;
         }).Run();
 
         Assert.Same(b, gridObject);
@@ -441,9 +368,9 @@ public class DesignerTests
         NewSheet().Step(f =>
         {
             Control a = AddLabel(f, new Rectangle(40, 40, 100, 30));
-            P.Click(f, "UserMode_Click");
+            TestHost.Click(f, "UserMode_Click");
             toolboxInUser = !P.Designer(f).Panel1Collapsed;
-            P.Click(f, "DesignMode_Click");
+            TestHost.Click(f, "DesignMode_Click");
             designAgain = P.Designer(f).CoverSheet.Site != null && P.Designer(f).CoverSheet.Site.DesignMode && !P.Designer(f).Panel1Collapsed;
             Drag(f, OnSheet(f, a.Left + 10, a.Top + 10));
             selectableAgain = Selected(f).SequenceEqual(new object[] { a });
@@ -463,9 +390,9 @@ public class DesignerTests
         {
             AddLabel(f, new Rectangle(40, 40, 100, 30));
             AddLabel(f, new Rectangle(40, 120, 100, 30));
-            ((ToolStripMenuItem)P.Get(f, "tsmiSelectAllToolStripMenuItem")).PerformClick();
+            ((ToolStripMenuItem)TestHost.GetField(f, "tsmiSelectAllToolStripMenuItem")).PerformClick();
             selected = Selected(f).Length;
-            P.Click(f, "tbtnInsertBarcode_Click");
+            TestHost.Click(f, "tbtnInsertBarcode_Click");
             Message esc = Message.Create(IntPtr.Zero, 0x100, (IntPtr)(int)Keys.Escape, IntPtr.Zero);
             f.PreFilterMessage(ref esc);
             disarmed = !P.Designer(f).ControlAddingState;
@@ -481,13 +408,13 @@ public class DesignerTests
         string[] items = null;
         NewSheet().Step(f =>
         {
-            var barcode = (Control)P.Service<IDesignerHost>(f).CreateComponent(typeof(CBarcodeControl));
+            var barcode = (Control)TestHost.Service<IDesignerHost>(f).CreateComponent(typeof(CBarcodeControl));
             barcode.Bounds = new Rectangle(40, 40, 160, 60);
             Select(f, barcode);
-            var overlay = (Control)P.Service<ISelectionUIOverlayService>(f);
+            var overlay = (Control)TestHost.Service<ISelectionUIOverlayService>(f);
             Point client = overlay.PointToClient(OnSheet(f, 60, 60));
-            P.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Right, 1, client.X, client.Y, 0));
-            var menu = (ContextMenuStrip)P.Get(P.Service<IMenuCommandService>(f), "m_cmsContextMenu");
+            TestHost.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Right, 1, client.X, client.Y, 0));
+            var menu = (ContextMenuStrip)TestHost.GetField(TestHost.Service<IMenuCommandService>(f), "m_cmsContextMenu");
             items = menu.Items.Cast<ToolStripItem>().Where(i => !(i is ToolStripSeparator)).Select(i => i.Text.Replace("&", "")).ToArray();
             menu.Close();
         }).Run();
@@ -519,7 +446,7 @@ public class DesignerTests
             if (d is frmPaperSizesFilter filter && stage == 1)
             {
                 foreach (string box in new[] { "chkShowISO216_A", "chkShowISO216_B", "chkShowISO269_C", "chkShowISO217_SRA", "chkShowD0", "chkShowAmerican", "chkShowEnglishPaper", "chkShowEnglishBook" })
-                    ((CheckBox)P.Get(filter, box)).Checked = box == "chkShowAmerican";
+                    ((CheckBox)TestHost.GetField(filter, box)).Checked = box == "chkShowAmerican";
                 stage = 2;
                 filter.DialogResult = DialogResult.OK;
                 return true;
@@ -535,7 +462,7 @@ public class DesignerTests
             }
             return false;
         };
-        script.Step(f => P.Click(f, "tbtnNew_Click")).Step(f =>
+        script.Step(f => TestHost.Click(f, "tbtnNew_Click")).Step(f =>
         {
             CCoversheet sheet = P.Designer(f).CoverSheet;
             paper = sheet.PaperSize;

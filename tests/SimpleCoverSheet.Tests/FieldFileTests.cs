@@ -7,7 +7,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
 using Neodynamic.WinControls.BarcodeProfessional;
 using SimpleCoverSheet;
@@ -28,34 +27,22 @@ namespace FieldFileTesting
     {
         public readonly List<string> Messages = new List<string>();
         public Func<Form, bool> Dialogs = f => false;
-        readonly Queue<Action<MainForm>> m_Steps = new Queue<Action<MainForm>>();
-        Exception m_Failure;
-        bool m_bBusy;
+        readonly StepPlayer m_Player = new StepPlayer();
         MainForm m_Form;
 
-        public Prog Step(Action<MainForm> step) { m_Steps.Enqueue(step); return this; }
+        public Prog Step(Action<MainForm> step) { m_Player.Add(step); return this; }
 
         public void Start(params string[] args)
         {
             SimpleCoverSheet.License.IsFreeware = true;
             CommandLine.Instance = CommandLine.Parse(args);
-            Thread thread = new Thread(() =>
+            TestHost.RunOnStaThread(() =>
             {
-                using (var timer = new System.Windows.Forms.Timer { Interval = 150 })
-                {
-                    timer.Tick += (s, e) => Tick(timer);
-                    timer.Start();
-                    try { typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { args }); }
-                    catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-                    // The program leaves its closed main form undisposed; Mono's finalizer would
-                    // dispose it later, off this thread, and fail.
-                    if (m_Form != null) m_Form.Dispose();
-                }
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            Assert.True(thread.Join(TimeSpan.FromSeconds(90)), "the program did not finish in time");
-            if (m_Failure != null) throw new Exception("failed on the UI thread", m_Failure);
+                try { TestHost.StartLikeProgramMain(args); }
+                // The program leaves its closed main form undisposed; Mono's finalizer would
+                // dispose it later, off this thread, and fail.
+                finally { if (m_Form != null) m_Form.Dispose(); }
+            }, Tick, 150, 90, "the program did not finish in time", () => m_Player.Failure);
         }
 
         void Tick(System.Windows.Forms.Timer timer)
@@ -67,59 +54,16 @@ namespace FieldFileTesting
                 if (Dialogs(open)) return;
                 if (open.GetType().Name == "MessageBoxForm")
                 {
-                    Messages.Add(string.Join(" | ", open.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)
-                        .Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(open) as string).Where(s => s != null)));
+                    Messages.Add(TestHost.MessageText(open));
                     open.Close();
                     return;
                 }
             }
-            if (m_bBusy) return;
+            if (m_Player.StepRunning) return;
             MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible && !f.InvokeRequired);
             if (form == null) return;
             m_Form = form;
-            if (m_Steps.Count == 0)
-            {
-                timer.Stop();
-                typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(form, false);
-                form.Close();
-                return;
-            }
-            Action<MainForm> step = m_Steps.Dequeue();
-            m_bBusy = true;
-            // Posted, so a modal dialog the step opens runs while this timer keeps ticking.
-            form.BeginInvoke(new Action(() =>
-            {
-                try { step(form); }
-                catch (Exception ex) { m_Failure = m_Failure ?? ex; m_Steps.Clear(); }
-                finally { m_bBusy = false; }
-            }));
-        }
-
-        public static object Call(object obj, string name, params object[] args)
-        {
-            MethodInfo m = obj.GetType().GetMethods(BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)
-                .First(x => x.Name == name && x.GetParameters().Length == args.Length);
-            return m.Invoke(obj, args);
-        }
-
-        public static void Click(MainForm form, string handler)
-        {
-            Call(form, handler, form, EventArgs.Empty);
-        }
-
-        public static T Service<T>(MainForm form) where T : class
-        {
-            return form.CsdCoverSheetDesigner.GetService(typeof(T)) as T;
-        }
-
-        /// <summary>Answers File > New with a blank sheet.</summary>
-        public static bool NewSheetDialog(Form dialog)
-        {
-            var options = dialog as frmNewCoversheetOptions;
-            if (options == null) return false;
-            options.rbBlank.Checked = true;
-            options.btnOk.PerformClick();
-            return true;
+            m_Player.PlayNext(timer, form);
         }
 
         /// <summary>The text boxes of a dialog in tab order, filled in turn, then OK.</summary>
@@ -133,13 +77,6 @@ namespace FieldFileTesting
 
     static class Sheets
     {
-        public static string Folder()
-        {
-            string folder = Path.Combine(Path.GetTempPath(), "ff-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(folder);
-            return folder;
-        }
-
         /// <summary>An .xcs sheet holding one label and one static barcode, saved as the program saves.</summary>
         public static string Write(string folder)
         {
@@ -171,14 +108,14 @@ namespace FieldFileTesting
         [InlineData("sheet.bin")]
         public void SaveCloseOpen_ALabelAndABarcode_ComeBackWithTheirPositionsAndValues(string name)
         {
-            string path = Path.Combine(Sheets.Folder(), name);
+            string path = Path.Combine(TestHost.NewTempFolder("ff-"), name);
             string[] saved = null, opened = null;
             string shown = null;
             bool closed = false;
-            var prog = new Prog { Dialogs = Prog.NewSheetDialog };
-            prog.Step(f => Prog.Click(f, "tsmiNew_Click")).Step(f =>
+            var prog = new Prog { Dialogs = TestHost.AnswerNewSheetDialog };
+            prog.Step(f => TestHost.Click(f, "tsmiNew_Click")).Step(f =>
             {
-                var host = Prog.Service<IDesignerHost>(f);
+                var host = TestHost.Service<IDesignerHost>(f);
                 var label = (CLabelControl)host.CreateComponent(typeof(CLabelControl));
                 label.SetLabelType(ESCSLabelType.scsStaticLabel);
                 label.Location = new Point(40, 40);
@@ -190,11 +127,11 @@ namespace FieldFileTesting
                 barcode.Value = "ABC-123";
                 saved = Sheets.Fields(f.CsdCoverSheetDesigner.CoverSheet);
                 typeof(MainForm).GetProperty("FileName").SetValue(f, path);
-                Prog.Click(f, "tsmiSave_Click");
-                Prog.Click(f, "tsmiClose_Click");
+                TestHost.Click(f, "tsmiSave_Click");
+                TestHost.Click(f, "tsmiClose_Click");
                 closed = f.CsdCoverSheetDesigner == null || f.CsdCoverSheetDesigner.CoverSheet == null;
                 // What File > Open does with the name its dialog returns.
-                Prog.Call(f, "LoadCoversheet", path);
+                TestHost.Call(f, "LoadCoversheet", path);
                 if (f.CsdCoverSheetDesigner.CoverSheet != null)
                 {
                     opened = Sheets.Fields(f.CsdCoverSheetDesigner.CoverSheet);
@@ -214,14 +151,14 @@ namespace FieldFileTesting
         [Fact]
         public void Save_IntoAFolderThatDoesNotExist_ShowsTheErrorAndKeepsTheSheetMarkedChanged()
         {
-            string path = Path.Combine(Sheets.Folder(), "missing", "sheet.xcs");
+            string path = Path.Combine(TestHost.NewTempFolder("ff-"), "missing", "sheet.xcs");
             bool changed = false;
-            var prog = new Prog { Dialogs = Prog.NewSheetDialog };
-            prog.Step(f => Prog.Click(f, "tsmiNew_Click")).Step(f =>
+            var prog = new Prog { Dialogs = TestHost.AnswerNewSheetDialog };
+            prog.Step(f => TestHost.Click(f, "tsmiNew_Click")).Step(f =>
             {
-                Prog.Service<IDesignerHost>(f).CreateComponent(typeof(CLabelControl));
+                TestHost.Service<IDesignerHost>(f).CreateComponent(typeof(CLabelControl));
                 typeof(MainForm).GetProperty("FileName").SetValue(f, path);
-                Prog.Click(f, "tsmiSave_Click");
+                TestHost.Click(f, "tsmiSave_Click");
                 changed = (bool)typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f);
             });
             prog.Start();
@@ -235,7 +172,7 @@ namespace FieldFileTesting
         [InlineData(true)]
         public void Start_WithASheetsPathOrItsUrlFrom127001_OpensTheSheet(bool url)
         {
-            string folder = Sheets.Folder();
+            string folder = TestHost.NewTempFolder("ff-");
             string path = Sheets.Write(folder);
             string argument = path;
             HttpListener server = null;
@@ -319,7 +256,7 @@ namespace FieldFileTesting
             var prog = new Prog();
             prog.Dialogs = d =>
             {
-                if (Prog.NewSheetDialog(d)) return true;
+                if (TestHost.AnswerNewSheetDialog(d)) return true;
                 var settings = d as BarcodeConfigurator.frmConfigurationForm;
                 if (settings == null) return false;
                 settingsShown = true;
@@ -332,19 +269,19 @@ namespace FieldFileTesting
                 ((Button)settings.AcceptButton).PerformClick();
                 return true;
             };
-            prog.Step(f => Prog.Click(f, "tsmiNew_Click")).Step(f =>
+            prog.Step(f => TestHost.Click(f, "tsmiNew_Click")).Step(f =>
             {
-                var barcode = (CBarcodeControl)Prog.Service<IDesignerHost>(f).CreateComponent(typeof(CBarcodeControl));
+                var barcode = (CBarcodeControl)TestHost.Service<IDesignerHost>(f).CreateComponent(typeof(CBarcodeControl));
                 barcode.Bounds = new Rectangle(40, 40, 160, 60);
                 barcode.SetBarcodeType(ESCSBarcodeType.scsStaticBarcode);
                 barcode.Value = "QR-77";
                 before = barcode.BarcodeControl.Symbology;
-                Prog.Service<ISelectionService>(f).SetSelectedComponents(new[] { barcode }, SelectionTypes.Replace);
-                var overlay = (Control)Prog.Service<ISelectionUIOverlayService>(f);
+                TestHost.Service<ISelectionService>(f).SetSelectedComponents(new[] { barcode }, SelectionTypes.Replace);
+                var overlay = (Control)TestHost.Service<ISelectionUIOverlayService>(f);
                 Point client = overlay.PointToClient(f.CsdCoverSheetDesigner.CoverSheet.PointToScreen(new Point(60, 60)));
-                Prog.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Right, 1, client.X, client.Y, 0));
-                var menuField = Prog.Service<IMenuCommandService>(f).GetType().GetField("m_cmsContextMenu", BindingFlags.Instance | BindingFlags.NonPublic);
-                var menu = (ContextMenuStrip)menuField.GetValue(Prog.Service<IMenuCommandService>(f));
+                TestHost.Call(overlay, "SelectionUIOverlay_MouseDown", overlay, new MouseEventArgs(MouseButtons.Right, 1, client.X, client.Y, 0));
+                var menuField = TestHost.Service<IMenuCommandService>(f).GetType().GetField("m_cmsContextMenu", BindingFlags.Instance | BindingFlags.NonPublic);
+                var menu = (ContextMenuStrip)menuField.GetValue(TestHost.Service<IMenuCommandService>(f));
                 ToolStripItem item = menu.Items.Cast<ToolStripItem>().First(i => i.Text.Replace("&", "") == "Barcode settings...");
                 menu.Close();
                 item.PerformClick();
@@ -370,17 +307,17 @@ namespace FieldFileTesting
             var prog = new Prog();
             prog.Dialogs = d =>
             {
-                if (Prog.NewSheetDialog(d)) return true;
+                if (TestHost.AnswerNewSheetDialog(d)) return true;
                 if (!(d is frmDesignPassword) || answering == d) return false;
                 answering = d;
                 // Posted, so the refusal's message box is answered by the next tick.
                 d.BeginInvoke(new Action(() => { Prog.Answer(d, answers.Dequeue()); answering = null; }));
                 return true;
             };
-            prog.Step(f => Prog.Click(f, "tsmiNew_Click"))
-                .Step(f => { Prog.Click(f, "designPasswordToolStripMenuItem_Click"); password = f.CsdCoverSheetDesigner.CoverSheet.Password; })
-                .Step(f => { Prog.Click(f, "UserMode_Click"); modes.Add(SharedProps.WorkMode); })
-                .Step(f => { Prog.Click(f, "DesignMode_Click"); modes.Add(SharedProps.WorkMode); });
+            prog.Step(f => TestHost.Click(f, "tsmiNew_Click"))
+                .Step(f => { TestHost.Click(f, "designPasswordToolStripMenuItem_Click"); password = f.CsdCoverSheetDesigner.CoverSheet.Password; })
+                .Step(f => { TestHost.Click(f, "UserMode_Click"); modes.Add(SharedProps.WorkMode); })
+                .Step(f => { TestHost.Click(f, "DesignMode_Click"); modes.Add(SharedProps.WorkMode); });
             prog.Start();
 
             Assert.Equal("s3cret", password);
@@ -398,10 +335,10 @@ namespace FieldFileTesting
             string[] handlers = { "oneRecordPerElementToolStripMenuItem_Click", "oneRecordPerPageToolStripMenuItem_Click", "manualToolStripMenuItem_Click" };
             string[] items = { "oneRecordPerElementToolStripMenuItem", "oneRecordPerPageToolStripMenuItem", "manualToolStripMenuItem" };
             string gotNumbers = null, gotIterate = null, @checked = null;
-            var prog = new Prog { Dialogs = Prog.NewSheetDialog };
-            prog.Step(f => Prog.Click(f, "tsmiNew_Click")).Step(f =>
+            var prog = new Prog { Dialogs = TestHost.AnswerNewSheetDialog };
+            prog.Step(f => TestHost.Click(f, "tsmiNew_Click")).Step(f =>
             {
-                var host = Prog.Service<IDesignerHost>(f);
+                var host = TestHost.Service<IDesignerHost>(f);
                 var source = (CBindingSource)host.CreateComponent(typeof(CBindingSource));
                 // Placed out of reading order; the numbers given by hand run backwards.
                 var fields = new List<CLabelControl>();
@@ -415,8 +352,8 @@ namespace FieldFileTesting
                 }
                 var reading = fields.OrderBy(c => c.Top).ThenBy(c => c.Left).ToList();
                 for (int i = 0; i < 3; i++) { reading[i].IterationOrderValue = 9 - i; reading[i].IterateOnDataAccess = false; }
-                Prog.Click(f, "manualToolStripMenuItem_Click");
-                Prog.Click(f, handlers[(int)order]);
+                TestHost.Click(f, "manualToolStripMenuItem_Click");
+                TestHost.Click(f, handlers[(int)order]);
                 gotNumbers = string.Join(",", reading.Select(c => c.IterationOrderValue));
                 gotIterate = string.Join(",", reading.Select(c => c.IterateOnDataAccess));
                 @checked = string.Join(",", items.Where(n => ((ToolStripMenuItem)typeof(MainForm).GetField(n, BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f)).Checked));
@@ -434,13 +371,13 @@ namespace FieldFileTesting
         [InlineData("notes.bin")]
         public void Open_AFileThatIsNotASheet_ShowsCouldNotOpenAndLeavesTheEditorEmpty(string name)
         {
-            string path = Path.Combine(Sheets.Folder(), name);
+            string path = Path.Combine(TestHost.NewTempFolder("ff-"), name);
             File.WriteAllText(path, "Shopping list: milk, bread");
             bool empty = false;
             var prog = new Prog();
             prog.Step(f =>
             {
-                Prog.Call(f, "LoadCoversheet", path);
+                TestHost.Call(f, "LoadCoversheet", path);
                 empty = f.CsdCoverSheetDesigner == null || f.CsdCoverSheetDesigner.CoverSheet == null;
             });
             prog.Start();

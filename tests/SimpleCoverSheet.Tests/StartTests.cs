@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
 using SimpleCoverSheet;
 using SimpleCoverSheetShared;
@@ -13,20 +11,7 @@ static class Sta
 {
     public static void Run(Action body, Func<bool> onTick)
     {
-        Exception failure = null;
-        Thread thread = new Thread(() =>
-        {
-            using (var timer = new System.Windows.Forms.Timer { Interval = 300 })
-            {
-                timer.Tick += (s, e) => { if (onTick()) timer.Stop(); };
-                timer.Start();
-                try { body(); } catch (Exception ex) { failure = ex; }
-            }
-        });
-        thread.SetApartmentState(ApartmentState.STA);
-        thread.Start();
-        Assert.True(thread.Join(TimeSpan.FromSeconds(60)), "the window was not closed in time");
-        if (failure != null) throw new Exception("failed on the UI thread", failure);
+        TestHost.RunOnStaThread(body, timer => { if (onTick()) timer.Stop(); }, 300, 60, "the window was not closed in time");
     }
 }
 
@@ -61,7 +46,7 @@ public class StartTests
         List<string> topMenus = null, unlabelled = null;
         int toolbars = 0;
         Sta.Run(
-            () => typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] }),
+            () => TestHost.StartLikeProgramMain(),
             () =>
             {
                 MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible);

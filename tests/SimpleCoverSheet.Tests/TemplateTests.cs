@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using SimpleCoverSheet;
@@ -19,125 +18,17 @@ using Xunit;
 
 namespace TemplateTesting
 {
-    /// <summary>
-    /// Starts the program its own way on an STA thread; a timer plays the steps on the main form
-    /// and hands every other open window to Dialogs (message boxes it leaves are noted and closed).
-    /// </summary>
-    class Prog
+    /// <summary>Starts the program the way Program.Main does and plays the steps on it (see ScriptedProgram).</summary>
+    class Prog : ScriptedProgram<Prog>
     {
-        public readonly List<string> Messages = new List<string>();
-        public Func<Form, bool> Dialogs = f => false;
-        readonly Queue<Action<MainForm>> m_Steps = new Queue<Action<MainForm>>();
-        MainForm m_Form;
-        Exception m_Failure;
-        bool m_bBusy;
-
-        public Prog Step(Action<MainForm> step) { m_Steps.Enqueue(step); return this; }
-
         public static T Field<T>(object obj, string name) where T : class
         {
-            for (Type t = obj.GetType(); t != null; t = t.BaseType)
-            {
-                FieldInfo f = t.GetField(name, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public);
-                if (f != null) return (T)f.GetValue(obj);
-            }
-            throw new MissingMemberException(obj.GetType().Name, name);
+            return (T)TestHost.GetField(obj, name);
         }
-
-        public static void Click(object form, string button)
-        {
-            object item = Field<object>(form, button);
-            if (item is ToolStripItem) ((ToolStripItem)item).PerformClick(); else ((Button)item).PerformClick();
-        }
-
-        public static string MessageText(Form box)
-        {
-            return string.Join(" | ", box.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)
-                .Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(box) as string).Where(s => s != null));
-        }
-
-        /// <summary>Runs the action later on the UI thread, so a modal window it opens leaves the timer ticking.</summary>
-        public void Post(Action action)
-        {
-            m_Form.BeginInvoke(new Action(() =>
-            {
-                try { action(); }
-                catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-            }));
-        }
-
-        /// <summary>
-        /// Fills in and accepts an open or save file dialog of Mono's own, one tick after it shows
-        /// (it lists its folder first); false for any other window.
-        /// </summary>
-        public bool AnswerFileDialog(Form dialog, string fileName)
-        {
-            if (dialog.GetType().Name != "DialogForm") return false;
-            var owner = dialog.GetType().GetField("owner", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(dialog) as FileDialog;
-            if (owner == null) return false;
-            if (!m_Seen.Contains(dialog))
-            {
-                m_Seen.Add(dialog);
-                return false;
-            }
-            ((ComboBox)typeof(FileDialog).GetField("fileNameComboBox", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(owner)).Text = fileName;
-            Post(() => ((Button)typeof(FileDialog).GetField("openSaveButton", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(owner)).PerformClick());
-            return true;
-        }
-
-        readonly HashSet<Form> m_Seen = new HashSet<Form>();
 
         public void Run()
         {
-            Thread thread = new Thread(() =>
-            {
-                using (var timer = new System.Windows.Forms.Timer { Interval = 200 })
-                {
-                    timer.Tick += (s, e) => Tick(timer);
-                    timer.Start();
-                    try { typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] }); }
-                    catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-                }
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            Assert.True(thread.Join(TimeSpan.FromSeconds(120)), "the program did not finish in time");
-            if (m_Failure != null) throw new Exception("failed on the UI thread", m_Failure);
-        }
-
-        void Tick(System.Windows.Forms.Timer timer)
-        {
-            foreach (Form open in Application.OpenForms.Cast<Form>().ToList())
-            {
-                // Windows left by other runs belong to other threads.
-                if (open is MainForm || !open.Visible || open.InvokeRequired) continue;
-                // After a failure every window is closed, so the program ends.
-                if (m_Failure != null) { m_Steps.Clear(); open.Close(); continue; }
-                try
-                {
-                    if (Dialogs(open)) return;
-                }
-                catch (Exception ex) { m_Failure = ex; return; }
-                if (open.GetType().Name == "MessageBoxForm")
-                {
-                    Messages.Add(MessageText(open));
-                    open.Close();
-                    return;
-                }
-            }
-            if (m_bBusy) return;
-            m_Form = m_Form ?? Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible && !f.InvokeRequired);
-            if (m_Form == null) return;
-            if (m_Steps.Count == 0)
-            {
-                timer.Stop();
-                typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(m_Form, false);
-                m_Form.Close();
-                return;
-            }
-            Action<MainForm> step = m_Steps.Dequeue();
-            m_bBusy = true;
-            Post(() => { try { step(m_Form); } finally { m_bBusy = false; } });
+            RunProgram(() => TestHost.StartLikeProgramMain());
         }
     }
 
@@ -145,15 +36,12 @@ namespace TemplateTesting
     class Settings : IDisposable
     {
         public readonly string Folder = Path.Combine(Path.GetTempPath(), "tpl-" + Guid.NewGuid().ToString("N"));
-        readonly string m_sOldConfigHome = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME");
+        readonly string m_sOldConfigHome;
 
         public Settings()
         {
             Directory.CreateDirectory(Path.Combine(Folder, "Templates"));
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Folder);
-            // Mono's file dialogs open in the desktop folder and stop with a message where it is missing.
-            File.WriteAllText(Path.Combine(Folder, "user-dirs.dirs"), "XDG_DESKTOP_DIR=\"" + Folder + "\"\n");
-            CConfiguration.Instance.Reload();
+            m_sOldConfigHome = TestHost.UseSettingsAndDesktopFolder(Folder);
             CConfiguration.Instance.TemplatesFolder = TemplatesFolder;
         }
 
@@ -161,8 +49,7 @@ namespace TemplateTesting
 
         public void Dispose()
         {
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", m_sOldConfigHome);
-            CConfiguration.Instance.Reload();
+            TestHost.RestoreSettingsFolder(m_sOldConfigHome);
             Directory.Delete(Folder, true);
         }
     }
@@ -236,7 +123,7 @@ namespace TemplateTesting
                     if (f is frmTemplatesManager && phase == 0)
                     {
                         phase = 1;
-                        prog.Post(() => Prog.Click(f, "btnCreateNew"));
+                        prog.Post(() => TestHost.PerformClick(f, "btnCreateNew"));
                         return true;
                     }
                     if (phase == 1 && prog.AnswerFileDialog(f, sheetFile))
@@ -249,16 +136,16 @@ namespace TemplateTesting
                         var editor = (frmTemplateEditor)f;
                         var tree = Prog.Field<TreeViewMS.TreeViewMS>(editor, "tvTemplateItems");
                         tree.SelectedNode = Editor.Node(tree, "Notes");
-                        Prog.Click(editor, "btnUp");
+                        TestHost.PerformClick(editor, "btnUp");
                         tree.SelectedNodes = new System.Collections.ArrayList { Editor.Node(tree, "Title"), Editor.Node(tree, "Notes") };
-                        Prog.Click(editor, "btnGroup");
+                        TestHost.PerformClick(editor, "btnGroup");
                         tree.SelectedNode = Editor.Node(tree, "Coversheet");
                         Editor.Boxes(editor)[0].Text = "Client sheet";
                         Editor.Boxes(editor)[1].Text = "Sheet for one client";
                         tree.SelectedNode = Editor.Node(tree, "Client");
                         Editor.Boxes(editor)[0].Text = "Who is the client?";
                         phase = 3;
-                        prog.Post(() => Prog.Click(editor, "btnOk"));
+                        prog.Post(() => TestHost.PerformClick(editor, "btnOk"));
                         return true;
                     }
                     if (phase == 3 && prog.AnswerFileDialog(f, templateFile))
@@ -277,7 +164,7 @@ namespace TemplateTesting
                     }
                     return false;
                 };
-                prog.Step(f => Prog.Click(f, "tsmiTemplatesManager")).Run();
+                prog.Step(f => TestHost.PerformClick(f, "tsmiTemplatesManager")).Run();
 
                 Assert.Empty(prog.Messages);
                 Assert.Equal(new[] { "Client sheet|Sheet for one client|" + templateFile }, listed);
@@ -328,7 +215,7 @@ namespace TemplateTesting
                     prog.Post(() => wizard.btnNext.PerformClick());
                     return true;
                 };
-                prog.Step(f => Prog.Click(f, "tsmiNew"))
+                prog.Step(f => TestHost.PerformClick(f, "tsmiNew"))
                     .Step(f =>
                     {
                         extraInfo = f.CsdCoverSheetDesigner.CoverSheet.Controls.OfType<CLabelControl>().ToDictionary(l => l.Name, l => l.ExtraInfo);
@@ -362,7 +249,7 @@ namespace TemplateTesting
                             rowsBefore = list.Items.Count;
                             list.Items[0].Selected = true;
                             phase = 1;
-                            prog.Post(() => Prog.Click(f, "btnDelete"));
+                            prog.Post(() => TestHost.PerformClick(f, "btnDelete"));
                             return true;
                         }
                         if (phase == 2)
@@ -376,7 +263,7 @@ namespace TemplateTesting
                     }
                     if (phase == 1 && f.GetType().Name == "MessageBoxForm")
                     {
-                        question = Prog.MessageText(f);
+                        question = TestHost.MessageText(f);
                         phase = 2;
                         Button ok = f.Controls.OfType<Button>().First(b => b.Text == "OK");
                         prog.Post(() => ok.PerformClick());
@@ -384,7 +271,7 @@ namespace TemplateTesting
                     }
                     return false;
                 };
-                prog.Step(f => Prog.Click(f, "tsmiTemplatesManager")).Run();
+                prog.Step(f => TestHost.PerformClick(f, "tsmiTemplatesManager")).Run();
 
                 Assert.Contains("Old", question);
                 Assert.Equal(1, rowsBefore);
@@ -403,7 +290,7 @@ namespace TemplateTesting
             using (new Settings())
             {
                 var first = new Prog();
-                first.Step(f => Prog.Click(f, "tsmiOptionsLanguageRussian")).Run();
+                first.Step(f => TestHost.PerformClick(f, "tsmiOptionsLanguageRussian")).Run();
 
                 CConfiguration.Instance.Reload();
                 bool russianTicked = false, englishTicked = true;
@@ -439,7 +326,7 @@ namespace TemplateTesting
                     return true;
                 }
             };
-            prog.Step(f => Prog.Click(f, "tsmiAbout")).Run();
+            prog.Step(f => TestHost.PerformClick(f, "tsmiAbout")).Run();
 
             Assert.Contains(COEMLocalizer.ApplicationCaption, title);
             Assert.Equal(COEMLocalizer.ApplicationCaption, name);

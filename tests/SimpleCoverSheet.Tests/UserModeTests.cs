@@ -82,35 +82,14 @@ namespace UserModeTesting
     {
         public readonly List<string> Messages = new List<string>();
         public Func<Form, bool> Dialogs = f => false;
-        readonly Queue<Action<MainForm>> m_Steps = new Queue<Action<MainForm>>();
-        Exception m_Failure;
-        bool m_bBusy;
+        readonly StepPlayer m_Player = new StepPlayer();
 
-        public Run Step(Action<MainForm> step) { m_Steps.Enqueue(step); return this; }
-
-        public static string MessageText(Form box)
-        {
-            return string.Join(" | ", box.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)
-                .Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(box) as string).Where(s => s != null));
-        }
+        public Run Step(Action<MainForm> step) { m_Player.Add(step); return this; }
 
         /// <summary>Starts the way Program.Main does; body is what runs on the STA thread.</summary>
         public void Go(Action body)
         {
-            Thread thread = new Thread(() =>
-            {
-                using (var timer = new System.Windows.Forms.Timer { Interval = 200 })
-                {
-                    timer.Tick += (s, e) => Tick(timer);
-                    timer.Start();
-                    try { body(); }
-                    catch (Exception ex) { m_Failure = m_Failure ?? ex; }
-                }
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            Assert.True(thread.Join(TimeSpan.FromSeconds(120)), "the program did not finish in time");
-            if (m_Failure != null) throw new Exception("failed on the UI thread", m_Failure);
+            TestHost.RunOnStaThread(body, Tick, 200, 120, "the program did not finish in time", () => m_Player.Failure);
         }
 
         void Tick(System.Windows.Forms.Timer timer)
@@ -118,31 +97,17 @@ namespace UserModeTesting
             List<Form> dialogs = Application.OpenForms.Cast<Form>().Where(f => !(f is MainForm) && f.Visible).ToList();
             foreach (Form open in dialogs.Where(f => f.GetType().Name == "MessageBoxForm"))
             {
-                string text = MessageText(open);
+                string text = TestHost.MessageText(open);
                 Messages.Add(text);
                 open.Close();
                 return;
             }
             foreach (Form open in dialogs)
                 if (Dialogs(open)) return;
-            if (m_bBusy) return;
+            if (m_Player.StepRunning) return;
             MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible);
             if (form == null) return;
-            if (m_Steps.Count == 0)
-            {
-                timer.Stop();
-                typeof(MainForm).GetField("m_bCoversheetChanged", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(form, false);
-                form.Close();
-                return;
-            }
-            Action<MainForm> step = m_Steps.Dequeue();
-            m_bBusy = true;
-            form.BeginInvoke(new Action(() =>
-            {
-                try { step(form); }
-                catch (Exception ex) { m_Failure = m_Failure ?? ex; m_Steps.Clear(); }
-                finally { m_bBusy = false; }
-            }));
+            m_Player.PlayNext(timer, form);
         }
     }
 
@@ -225,11 +190,6 @@ namespace UserModeTesting
     [Collection("windows")]
     public class UserModeTests
     {
-        static void Click(MainForm form, string button)
-        {
-            ((ToolStripItem)typeof(MainForm).GetField(button, BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form)).PerformClick();
-        }
-
         /// <summary>Presses the OK button of Mono's print dialog.</summary>
         static bool AcceptPrintDialog(Form dialog)
         {
@@ -278,7 +238,7 @@ namespace UserModeTesting
                     seen.Add(((CCoversheetFieldControl)sheet.Controls["Person"]).Value + "/" + ((CCoversheetFieldControl)sheet.Controls["Code"]).Value);
                 }
             });
-            run.Go(() => typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new[] { file.Path } }));
+            run.Go(() => TestHost.StartLikeProgramMain(file.Path));
 
             Assert.Empty(run.Messages);
             Assert.Equal("ACME", client);
@@ -304,9 +264,9 @@ namespace UserModeTesting
             {
                 f.UserBinder.Panel.Items["Client"].Value = "ACME";
                 f.UserBinder.Position = 1;
-                Click(f, "tbtnPrint");
+                TestHost.PerformClick(f, "tbtnPrint");
             });
-            run.Go(() => typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new[] { file.Path } }));
+            run.Go(() => TestHost.StartLikeProgramMain(file.Path));
 
             string printed = Printer.WaitForNew(before);
             Assert.True(printDialog);
@@ -364,7 +324,7 @@ namespace UserModeTesting
             CommandLine.Instance = CommandLine.Parse(args);
             var run = new Run();
             run.Step(f => userMode = f.UserBinder != null);
-            run.Go(() => typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { args }));
+            run.Go(() => TestHost.StartLikeProgramMain(args));
 
             Thread.Sleep(3000);
             Assert.True(License.IsFreeware);
@@ -388,8 +348,8 @@ namespace UserModeTesting
                 d.Close();
                 return true;
             };
-            run.Step(f => Click(f, "tbtnPrint"));
-            run.Go(() => typeof(MainForm).Assembly.EntryPoint.Invoke(null, new object[] { new[] { file.Path } }));
+            run.Step(f => TestHost.PerformClick(f, "tbtnPrint"));
+            run.Go(() => TestHost.StartLikeProgramMain(file.Path));
 
             Assert.False(printDialog);
             Assert.Contains(run.Messages, m => m.Contains("Please enter a value for each field to continue."));
