@@ -1408,28 +1408,7 @@ namespace SimpleCoverSheet
         {
             bitmap.SetResolution(this.DpiX, this.DpiY);
             using (Graphics g = Graphics.FromImage(bitmap))
-                DrawControl(this, g, targetBounds.Location);
-        }
-
-        // A control's own Visible flag: Visible reads false for every child of a hidden window (a
-        // /hide run), while a field hidden by its data is hidden by its own flag (Mono's name).
-        private static readonly System.Reflection.PropertyInfo s_piOwnVisible =
-            typeof(Control).GetProperty("VisibleInternal", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
-
-        private static void DrawControl(Control control, Graphics g, Point at)
-        {
-            using (Bitmap image = new Bitmap(control.Width, control.Height))
-            {
-                control.DrawToBitmap(image, new Rectangle(0, 0, control.Width, control.Height));
-                g.DrawImage(image, at);
-            }
-            for (int i = control.Controls.Count - 1; i >= 0; i--)
-            {
-                Control child = control.Controls[i];
-                bool shown = s_piOwnVisible != null ? (bool)s_piOwnVisible.GetValue(child, null) : child.Visible;
-                if (shown && child.Width > 0 && child.Height > 0)
-                    DrawControl(child, g, new Point(at.X + child.Left, at.Y + child.Top));
-            }
+                Designer.CControlRenderer.Render(this, g, targetBounds.Location);
         }
 
         public void ReorderIterationNumbers()

@@ -25,6 +25,11 @@ namespace SimpleCoverSheet.Designer
             }
         }
 
+        // A control's own Visible flag: Visible reads false for every child of a hidden window (a
+        // /hide run), while a field hidden by its data is hidden by its own flag (Mono's name).
+        private static readonly System.Reflection.PropertyInfo s_piOwnVisible =
+            typeof(Control).GetProperty("VisibleInternal", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
+
         internal static void Render(Control control, Graphics g, Point at)
         {
             if (control.Width <= 0 || control.Height <= 0)
@@ -37,7 +42,8 @@ namespace SimpleCoverSheet.Designer
             for (int i = control.Controls.Count - 1; i >= 0; i--)
             {
                 Control child = control.Controls[i];
-                if (child.Visible)
+                bool shown = s_piOwnVisible != null ? (bool)s_piOwnVisible.GetValue(child, null) : child.Visible;
+                if (shown)
                     Render(child, g, new Point(at.X + child.Left, at.Y + child.Top));
             }
         }
