@@ -750,7 +750,8 @@ Public Class ExifCom
             '' -- copy image to temp directory make additions \\
             System.IO.File.Copy(ImagePath, _TempFile, True)
             _Image = CType(Image.FromFile(ImagePath), Bitmap)
-            If _Image.RawFormat.Equals(ImageFormat.Tiff) Then ReadTags(ImagePath)
+            If _Image.RawFormat.Equals(ImageFormat.Tiff) Then ReadTags(ImagePath, "taglib/tiff")
+            If _Image.RawFormat.Equals(ImageFormat.Jpeg) Then ReadTags(ImagePath, "taglib/jpeg")
             ' This tags every loaded image in memory, and it reaches disk only on save.
             SoftwareUsed = "SimpleIndex"
             Return True
@@ -890,7 +891,8 @@ Public Class ExifCom
                     myMultiFrameParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
                     _ImageTemp.SaveAdd(myMultiFrameParameters)
                 Catch ex As NotImplementedException
-                    RewriteTiff(NewFileName)
+                    ' A JPEG or PNG source has no compression or pages to add: its one frame stays as written.
+                    If myBitmap.RawFormat.Equals(ImageFormat.Tiff) Then RewriteTiff(NewFileName)
                 End Try
                 'Save TIFF---------------------------------------------------------------------------------------
                 _Image.Dispose()
@@ -959,12 +961,13 @@ Public Class ExifCom
         _Image = CType(Image.FromFile(FileName), Bitmap)
     End Sub
 
-    '' -- libgdiplus loads from a TIFF only the tags it knows: the byte, ASCII and undefined ones \\
-    '' -- of the first directory that it left out are added through TagLibSharp \\
-    Private Sub ReadTags(ByVal FileName As String)
-        Using myFile As TagLib.File = TagLib.File.Create(FileName, "taglib/tiff", TagLib.ReadStyle.Average)
+    '' -- libgdiplus loads from a TIFF or JPEG only the tags it knows: the byte, ASCII and undefined ones \\
+    '' -- of the first directory and its EXIF and GPS directories that it left out are added through TagLibSharp \\
+    Private Sub ReadTags(ByVal FileName As String, ByVal MimeType As String)
+        Using myFile As TagLib.File = TagLib.File.Create(FileName, MimeType, TagLib.ReadStyle.Average)
             Dim myTag As TagLib.IFD.IFDTag = CType(myFile.GetTag(TagLib.TagTypes.TiffIFD), TagLib.IFD.IFDTag)
-            For Each myEntry As TagLib.IFD.IFDEntry In myTag.Structure.Directories(0).Values
+            If myTag Is Nothing Then Return
+            For Each myEntry As TagLib.IFD.IFDEntry In {myTag.Structure.Directories(0)}.Concat(myTag.ExifIFD.Directories).Concat(myTag.GPSIFD.Directories).SelectMany(Function(d) d.Values)
                 Dim myType As UShort, myCount As UInteger
                 Dim myData As TagLib.ByteVector = myEntry.Render(False, 0, myType, myCount)
                 If (myType = 1 OrElse myType = 2 OrElse myType = 7) AndAlso Array.IndexOf(_Image.PropertyIdList, CInt(myEntry.Tag)) < 0 Then
@@ -996,8 +999,20 @@ Public Class ExifCom
                         myIFD.SetEntry(0, New TagLib.IFD.Entries.UndefinedIFDEntry(CUShort(myItem.Id), New TagLib.ByteVector(myItem.Value)))
                 End Select
             Next
+            SortEntries(myTag.Structure.Directories(0))
             myFile.Save()
         End Using
+    End Sub
+
+    '' -- TIFF wants each directory in ascending tag order, and SetEntry adds a new tag at the end: \\
+    '' -- the entries of Directory and of the directories under it are put in order \\
+    Private Shared Sub SortEntries(ByVal Directory As TagLib.IFD.IFDDirectory)
+        Dim myEntries As TagLib.IFD.IFDEntry() = Directory.Values.OrderBy(Function(e) e.Tag).ToArray()
+        Directory.Clear()
+        For Each myEntry As TagLib.IFD.IFDEntry In myEntries
+            Directory.Add(myEntry.Tag, myEntry)
+            If TypeOf myEntry Is TagLib.IFD.Entries.SubIFDEntry Then Array.ForEach(CType(myEntry, TagLib.IFD.Entries.SubIFDEntry).Structure.Directories, AddressOf SortEntries)
+        Next
     End Sub
 
     '' -- libgdiplus cannot write a 1bpp TIFF: LibTiff.NET writes bm's bits, uncompressed, as a file of one page \\

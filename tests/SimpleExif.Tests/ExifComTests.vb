@@ -177,6 +177,56 @@ Public Class ExifComTests
     End Sub
 
     <Fact>
+    Public Sub SaveAsJpeg_TagsLibgdiplusSkips_AreReadBack()
+        Dim mySaved As String = Images.PathOf("saved.jpg")
+        Using myExif As New ExifCom()
+            myExif.GetImage(Images.Make("jpeg-plain.jpg"))
+            myExif.HostComputer = "Host"
+            myExif.PageName = "Page 1"
+            myExif.InkNames = "Black"
+            myExif.SaveAsJpeg(mySaved)
+        End Using
+        Using myExif As New ExifCom()
+            myExif.GetImage(mySaved)
+            Assert.Equal({"Host", "Page 1", "Black"}, {myExif.HostComputer, myExif.PageName, myExif.InkNames})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsTiff_FromJpeg_WritesOnePageWithTheTags()
+        Dim mySaved As String = Images.PathOf("saved.tif")
+        Using myExif As New ExifCom()
+            myExif.GetImage(Images.Make("jpeg-plain.jpg"))
+            myExif.Artist = "Ann"
+            myExif.SaveAsTiff(mySaved)
+        End Using
+        Assert.Equal(Tuple.Create(1, 1), TestImages.TiffInfo(mySaved))
+        Using myExif As New ExifCom()
+            Assert.True(myExif.GetImage(mySaved))
+            Assert.Equal("Ann", myExif.Artist)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsTiff_TagsInAscendingOrder_ExifTagsReadBack()
+        Dim mySaved As String = Images.PathOf("saved.tif")
+        Using myExif As New ExifCom()
+            myExif.GetImage(Images.Make("lzw.tif"))
+            myExif.SetPropertyRaw(ExifCom.TagName.ImageDescription, "A picture", ExifCom.TagData.ImageDescription)
+            myExif.SetPropertyRaw(ExifCom.TagName.ExifUserComment, "a comment", ExifCom.TagData.ExifUserComment)
+            myExif.SaveAsTiff(mySaved)
+        End Using
+        Using myFile As TagLib.File = TagLib.File.Create(mySaved)
+            Dim myTags As UShort() = CType(myFile.GetTag(TagLib.TagTypes.TiffIFD), TagLib.IFD.IFDTag).Structure.Directories(0).Keys.ToArray()
+            Assert.Equal(myTags.OrderBy(Function(t) t), myTags)
+        End Using
+        Using myExif As New ExifCom()
+            myExif.GetImage(mySaved)
+            Assert.Equal("a comment", myExif.GetExifRaw(ExifCom.TagName.ExifUserComment, ExifCom.TagData.ExifUserComment))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Dispose_WithNoImageLoaded_DoesNotThrow()
         Dim myExif As New ExifCom()
         myExif.Dispose()
