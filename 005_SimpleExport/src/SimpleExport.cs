@@ -467,7 +467,7 @@ namespace Simple.Export
 
                                             if (this.mSourceFilesToBase64)
                                             {
-                                                _tableIndex.Rows[_indexLine][i] = ImageToBase64(ImageFolder + _arrayIndexFileLine[i]);
+                                                _tableIndex.Rows[_indexLine][i] = ImageToBase64(_imageFolder + _arrayIndexFileLine[i]);
                                             }
                                             else
                                             {
@@ -480,7 +480,7 @@ namespace Simple.Export
 
                                             if (mSourceFilesToBase64)
                                             {
-                                                _tableIndex.Rows[_indexLine][i] = ImageToBase64(ImageFolder + _arrayIndexFileLine[i]);
+                                                _tableIndex.Rows[_indexLine][i] = ImageToBase64(_imageFolder + _arrayIndexFileLine[i]);
                                             }
                                             else
                                             {
@@ -510,7 +510,7 @@ namespace Simple.Export
 
                                         if (mSourceFilesToBase64)
                                         {
-                                            _tableIndex.Rows[_indexLine][i] = ImageToBase64(ImageFolder + _arrayIndexFileLine[i]);
+                                            _tableIndex.Rows[_indexLine][i] = ImageToBase64(_imageFolder + _arrayIndexFileLine[i]);
                                         }
                                         else
                                         {
@@ -523,7 +523,7 @@ namespace Simple.Export
                                     _tableImages.Rows[_imageRow]["Target"] = _arrayIndexFileLine[i];
                                     if (mSourceFilesToBase64)
                                     {
-                                        _tableIndex.Rows[_indexLine][i] = ImageToBase64(ImageFolder + _arrayIndexFileLine[i]);
+                                        _tableIndex.Rows[_indexLine][i] = ImageToBase64(_imageFolder + _arrayIndexFileLine[i]);
                                     }
                                     else
                                     {
@@ -536,11 +536,11 @@ namespace Simple.Export
                                 _tableImages.Rows[_imageRow]["Target"] = _arrayIndexFileLine[i];
                                 if (mSourceFilesToBase64)
                                 {
-                                    _tableIndex.Rows[_indexLine][i] = ImageToBase64(ImageFolder + _arrayIndexFileLine[i]);
+                                    _tableIndex.Rows[_indexLine][i] = ImageToBase64(_imageFolder + _arrayIndexFileLine[i]);
                                 }
                                 else if (mSourceFilesLeave)
                                 {
-                                    _tableIndex.Rows[_indexLine][i] = ImageFolder + _arrayIndexFileLine[i];
+                                    _tableIndex.Rows[_indexLine][i] = _imageFolder + _arrayIndexFileLine[i];
                                 }
                                 else
                                 {

@@ -92,6 +92,23 @@ public class SimpleExportTests
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(decoded));
     }
 
+    [Theory]
+    [InlineData(true)]
+    [InlineData(false)]
+    public void RunJob_Base64OrLeave_TakeImagesFromTheResolvedImageFolder(bool base64)
+    {
+        var job = new JobFolder();
+        var export = job.Export(job.XmlXsl, Path.Combine(job.Out, "export.xml"));
+        export.ImageFolder = job.Images.Replace(Path.GetTempPath(), "%USERTEMP%");
+        export.mSourceFilesToBase64 = base64;
+        export.mSourceFilesLeave = !base64;
+
+        export.RunJob();
+
+        string source = job.Images + "\\sub\\a.tif";
+        Assert.Equal(base64 ? export.ImageToBase64(source) : source, Documents(Path.Combine(job.Out, "export.xml"))[0].Element("Image").Value);
+    }
+
     [Fact]
     public void RunJob_SeparateOutput_WritesOneFilePerDocument()
     {
