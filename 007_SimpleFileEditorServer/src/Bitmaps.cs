@@ -33,13 +33,17 @@ namespace Simple.FileEditor.Server
 
         /// <summary>
         /// Quality is passed to the GDI+ JPEG encoder as a long and is expected to be in the range
-        /// 0 to 100.
+        /// 0 to 100. PageNumber (1-based; 0 means 1) chooses the page of a TIFF source.
         /// </summary>
-        public static void ConvertToJpeg(string SourceFile, string DestFile, int Quality = 90)
+        public static void ConvertToJpeg(string SourceFile, string DestFile, int Quality = 90, int PageNumber = 1)
         {
 
             using (Bitmap img = new Bitmap(SourceFile))
             {
+                if (PageNumber > 1 && img.RawFormat.Equals(ImageFormat.Tiff))
+                {
+                    img.SelectActiveFrame(FrameDimension.Page, PageNumber - 1);
+                }
                 ImageCodecInfo jpegEncoder = GetEncoder(ImageFormat.Jpeg);
                 System.Drawing.Imaging.Encoder myEncoder = System.Drawing.Imaging.Encoder.Quality;
                 EncoderParameters myEncoderParameters = new EncoderParameters(1);
@@ -193,7 +197,7 @@ namespace Simple.FileEditor.Server
 
         /// <summary>
         /// Returns the locked pixel rows including their padding, stride times height bytes. Any
-        /// temporary bitonal copy is disposed here; the caller's bitmap is not.
+        /// temporary bitonal or 32-bit copy is disposed here; the caller's bitmap is not.
         /// </summary>
         public static byte[] GetImageBytes(Bitmap img, PixelFormat format)
         {
@@ -217,6 +221,12 @@ namespace Simple.FileEditor.Server
                 }
                 else
                 {
+                    // libgdiplus cannot lock a palette (indexed) bitmap as 24-bit, so such a bitmap
+                    // is read through a 32-bit copy.
+                    if ((img.PixelFormat & PixelFormat.Indexed) != 0)
+                    {
+                        tmpImage = new Bitmap(img);
+                    }
                     bmpdata = tmpImage.LockBits(rect, ImageLockMode.ReadWrite, format);
                 }
                 retval = new byte[bmpdata.Stride * bmpdata.Height];

@@ -5,11 +5,12 @@ namespace Simple.FileEditor.Server
 {
     /// <summary>
     /// Writes the current directory of one TIFF into another as an 8-bit RGB page, whatever its
-    /// source colour model, compressed with m_compression (JPEG pages are stored as YCbCr).
+    /// source colour model, compressed with m_compression (JPEG pages are stored as YCbCr, at m_jpegquality).
     /// </summary>
     internal class Converter
     {
         public Compression m_compression = Compression.NONE;
+        public int m_jpegquality = 75;
 
         public bool tiffcvt(Tiff inImage, Tiff outImage)
         {
@@ -33,6 +34,7 @@ namespace Simple.FileEditor.Server
             {
                 outImage.SetField(TiffTag.PHOTOMETRIC, Photometric.YCBCR);
                 outImage.SetField(TiffTag.JPEGCOLORMODE, JpegColorMode.RGB);
+                outImage.SetField(TiffTag.JPEGQUALITY, m_jpegquality);
             }
             else
             {

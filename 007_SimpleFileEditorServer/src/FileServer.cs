@@ -146,6 +146,7 @@ namespace Simple.FileEditor.Server
                                     break;
                                 case CompressionType.Jpeg:
                                     convert.m_compression = Compression.JPEG;
+                                    convert.m_jpegquality = JpegQuality;
                                     break;
                                 default:
                                     convert.m_compression = Compression.NONE;
@@ -298,7 +299,7 @@ namespace Simple.FileEditor.Server
                 }
                 else if (Simple.FileFunctions.FileTypes.IsInType(DestFile, "jpg,jpe"))
                 {
-                    Bitmaps.ConvertToJpeg(SourceFile, DestFile, JpegQuality);
+                    Bitmaps.ConvertToJpeg(SourceFile, DestFile, JpegQuality, PageNumber);
                 }
                 else
                 {

@@ -59,7 +59,7 @@ namespace Atalasoft.Imaging.Codec.Pdf
         }
     }
 
-    /// <summary>Rasterises pages at Resolution dpi through pdftoppm.</summary>
+    /// <summary>Rasterises pages at Resolution dpi through pdftoppm; 0 is "not set", pdftoppm's own default of 150 dpi.</summary>
     public class PdfDecoder : MultiFramedImageDecoder
     {
         public int Resolution { get; set; } = 96;
@@ -79,9 +79,10 @@ namespace Atalasoft.Imaging.Codec.Pdf
 
         public override AtalaImage Read(Stream stream, int frameIndex, ProgressEventHandler progress)
         {
-            if (Resolution <= 0)
+            int dpi = Resolution == 0 ? 150 : Resolution;
+            if (dpi <= 0)
                 throw new InvalidOperationException("The PDF decoder's Resolution must be positive to rasterise a page.");
-            return new AtalaImage(Poppler.Rasterize(AllBytes(stream), frameIndex + 1, Resolution), Resolution, Resolution);
+            return new AtalaImage(Poppler.Rasterize(AllBytes(stream), frameIndex + 1, dpi), dpi, dpi);
         }
     }
 

@@ -78,6 +78,16 @@ namespace SimpleFileEditorClient.Tests
         }
 
         [Fact]
+        public void ConvertFiles_VectorPdfWithNoResolutionSet_RendersAtPdftoppmsDefault()
+        {
+            string pdf = f.Pdf("a.pdf", 1);
+
+            Assert.True(fc.ConvertFiles(new[] { pdf }, "tif"), fc.StatusMessage);
+
+            Assert.Equal(new[] { (int)System.Math.Ceiling(TestFiles.PdfWidth(1) * 150 / 72) }, TestFiles.TiffPages(f.P("a.tif")).Select(p => p.Width));
+        }
+
+        [Fact]
         public void ConvertFiles_ToASinglePageType_WritesTheImageBesideTheOriginal()
         {
             string png = f.Image("a.png");

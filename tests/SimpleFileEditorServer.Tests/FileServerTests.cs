@@ -1,4 +1,6 @@
 using System;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -41,6 +43,20 @@ public class FileServerTests : IDisposable
     }
 
     [Fact]
+    public void SaveTiffPage_ToJpegPages_UsesJpegQuality()
+    {
+        string src = img.Tiff("three.tif", true, false, true);
+        fs.SetJpegQuality(95, 1, 3);
+        Assert.True(fs.SaveTiffPage(src, img.P("hi.tif"), 2, 0, 0, true), fs.StatusMessage);
+        fs.SetJpegQuality(30, 1, 3);
+        Assert.True(fs.SaveTiffPage(src, img.P("lo.tif"), 2, 0, 0, true), fs.StatusMessage);
+
+        int[] page = TestImages.Read(src)[1].rgba;
+        int hi = TestImages.MaxDiff(page, TestImages.Read(img.P("hi.tif"))[0].rgba), lo = TestImages.MaxDiff(page, TestImages.Read(img.P("lo.tif"))[0].rgba);
+        Assert.True(lo > hi, $"largest colour error: {lo} at quality 30, {hi} at quality 95");
+    }
+
+    [Fact]
     public void ConvertTiffFile_RecompressesEveryPage()
     {
         string src = img.Tiff("three.tif", true, false, true);
@@ -63,6 +79,32 @@ public class FileServerTests : IDisposable
         Assert.True(fs.SaveImageAs(src, dest, 2), fs.StatusMessage);
 
         Assert.Equal(0, TestImages.MaxDiff(TestImages.Read(src)[1].rgba, TestImages.Read(dest).Single().rgba));
+    }
+
+    [Fact]
+    public void SaveImageAs_TiffPageToJpeg_WritesThatPage()
+    {
+        string src = img.Tiff("three.tif", true, false, true);
+        string dest = img.P("p2.jpg");
+
+        Assert.True(fs.SaveImageAs(src, dest, 2), fs.StatusMessage);
+
+        using (var jpg = new Bitmap(dest))
+            Assert.InRange(jpg.GetPixel(20, 15).B, 100, 156); // page 2's blue is 128; page 1 is black there
+    }
+
+    [Fact]
+    public void SaveImageAs_GifToTiff_KeepsThePixels()
+    {
+        string gif = img.P("a.gif"), dest = img.P("a.tif");
+        using (var png = new Bitmap(img.Png("a.png"))) png.Save(gif, ImageFormat.Gif);
+
+        Assert.True(fs.SaveImageAs(gif, dest, 0), fs.StatusMessage);
+
+        int[] rgba = TestImages.Read(dest).Single().rgba;
+        using (var g = new Bitmap(gif))
+            for (int i = 0; i < rgba.Length; i++)
+                Assert.Equal(g.GetPixel(i % TestImages.W, i / TestImages.W).ToArgb(), Color.FromArgb(Tiff.GetR(rgba[i]), Tiff.GetG(rgba[i]), Tiff.GetB(rgba[i])).ToArgb());
     }
 
     [Fact]
