@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using SimpleCoverSheet;
+using SimpleCoverSheet.Configuration;
 using SimpleCoverSheetShared;
 using Xunit;
 
@@ -67,6 +69,40 @@ public class StartTests
         Assert.Equal(new[] { "File", "Options", "Help" }, topMenus);
         Assert.True(toolbars >= 2, "toolbars: " + toolbars);
         Assert.Empty(unlabelled);
+    }
+
+    [Fact]
+    public void Program_WithRussianInTheSettings_ShowsItsMenuAndMessagesInRussian()
+    {
+        string folder = TestHost.NewTempFolder("ru-");
+        string oldConfigHome = TestHost.UseSettingsAndDesktopFolder(folder);
+        string message = null, fileMenu = null;
+        try
+        {
+            CConfiguration.Instance.CurrentCulture = "ru-RU";
+            CConfiguration.Instance.Save();
+            CConfiguration.Instance.Reload();
+            Sta.Run(
+                () => TestHost.StartLikeProgramMain(Path.Combine(folder, "missing.xcs")),
+                () =>
+                {
+                    Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name == "MessageBoxForm");
+                    if (box != null) { message = TestHost.MessageText(box); box.Close(); return false; }
+                    MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault(f => f.Visible);
+                    if (form == null) return false;
+                    fileMenu = AllControls(form).OfType<MenuStrip>().Single().Items[0].Text;
+                    TestHost.CloseWithoutSaving(form);
+                    return true;
+                });
+        }
+        finally
+        {
+            TestHost.RestoreSettingsFolder(oldConfigHome);
+            Directory.Delete(folder, true);
+        }
+
+        Assert.Equal("&Файл", fileMenu);
+        Assert.Contains("Не удалось открыть файл", message);
     }
 }
 
