@@ -345,6 +345,29 @@ public class DataWizardTests
     }
 
     [Fact]
+    public void InsertLabel_NamedInTheWizardThenCopiedAndPasted_TheCopyTakesANewName()
+    {
+        string[] names = null;
+        var script = new SheetScript(ItemAnswers("rbP2Written", null).Answer);
+        script.Step(f => TestHost.Click(f, "tsmiNew_Click"))
+            .Step(f => Draw(f, typeof(CLabelControl)))
+            .Step(f =>
+            {
+                var label = f.CsdCoverSheetDesigner.CoverSheet.Controls.OfType<CLabelControl>().Single();
+                TestHost.Service<ISelectionService>(f).SetSelectedComponents(new[] { label });
+                TestHost.PerformClick(f, "tsmiCopyToolStripMenuItem");
+                TestHost.PerformClick(f, "tsmiPasteToolStripMenuItem");
+                names = f.CsdCoverSheetDesigner.CoverSheet.Controls.OfType<CLabelControl>().Select(c => c.Name).ToArray();
+            });
+        script.Run();
+        Assert.Empty(script.Messages);
+
+        Assert.Equal(2, names.Length);
+        Assert.Contains("Field", names);
+        Assert.NotEqual(names[0], names[1]);
+    }
+
+    [Fact]
     public void EditField_ADataBarcodeOpenedWithoutOwner_TakesTheNewColumn()
     {
         SheetDb.Create();

@@ -17,7 +17,7 @@ namespace SimpleCoversheet.Controls
 
         public event PropertyChangedEventHandler PropertyChanged;
 
-        /// <summary>Name of the control; saved with it, and a change runs OnRename.</summary>
+        /// <summary>Name of the control and of its designer site; saved with it, and a change runs OnRename.</summary>
         [Browsable(false)]
         [CIncludeIntoSerialization]
         public new string Name
@@ -28,6 +28,8 @@ namespace SimpleCoversheet.Controls
                 if (base.Name != value)
                 {
                     base.Name = value;
+                    if (Site != null && Site.Name != value)
+                        Site.Name = value;
                     OnRename();
                 }
             }
