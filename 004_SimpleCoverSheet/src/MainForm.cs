@@ -488,7 +488,7 @@ namespace SimpleCoverSheet
 
 		private void tsmiExit_Click(object sender, EventArgs e)
 		{
-			Application.Exit();
+			Close();
 		}
 
 		private void tsmiOpenFromFile_Click(object sender, EventArgs e)

@@ -311,6 +311,20 @@ namespace TemplateTesting
         }
 
         [Fact]
+        public void FileExit_AfterChoosingRussian_SavesTheLanguageToConfigXml()
+        {
+            using (var settings = new Settings())
+            {
+                new Prog().Step(f => TestHost.PerformClick(f, "tsmiOptionsLanguageRussian"))
+                    .Step(f => TestHost.PerformClick(f, "tsmiExit")).Run();
+
+                string config = Path.Combine(settings.Folder, "config.xml");
+                Assert.True(File.Exists(config));
+                Assert.Contains("<CurrentCulture>ru-RU</CurrentCulture>", File.ReadAllText(config));
+            }
+        }
+
+        [Fact]
         public void About_ShowsTheApplicationNameAndVersion()
         {
             string title = null, name = null, version = null;
