@@ -424,6 +424,47 @@ public class DesignerTests
         Assert.Contains(items, i => i.Contains("Settings") || i.Contains("settings"));
     }
 
+    /// <summary>
+    /// Whether a column from at.X on, width wide, is dark 20, 30 and 40 pixels below at.Y, as a bar is
+    /// and the sheet's grid dots are not.
+    /// </summary>
+    static bool BarsIn(Bitmap image, Point at, int width)
+    {
+        return Enumerable.Range(at.X, width).Any(x => new[] { 20, 30, 40 }.All(dy => image.GetPixel(x, at.Y + dy).GetBrightness() < 0.3f));
+    }
+
+    [Fact]
+    public void Barcode_WiderThanItsBox_IsCutAtTheBoxOnScreenAndOnThePrintedSheet()
+    {
+        bool symbolWider = false, inBox = false, besideOnScreen = true, besidePrinted = true;
+        NewSheet().Step(f =>
+        {
+            CCoversheet sheet = P.Designer(f).CoverSheet;
+            var barcode = (CBarcodeControl)TestHost.Service<IDesignerHost>(f).CreateComponent(typeof(CBarcodeControl));
+            barcode.Bounds = new Rectangle(40, 40, 216, 90);
+            barcode.Value = "INV2024-77";
+            symbolWider = barcode.BarcodeControl.Width > barcode.Width;
+            var beside = new Point(barcode.Right + 2, barcode.Top);
+            var overlay = (Control)TestHost.Service<ISelectionUIOverlayService>(f);
+            using (var screen = new Bitmap(overlay.Width, overlay.Height))
+            {
+                overlay.DrawToBitmap(screen, new Rectangle(Point.Empty, overlay.Size));
+                besideOnScreen = BarsIn(screen, overlay.PointToClient(sheet.PointToScreen(beside)), 150);
+            }
+            using (var page = new Bitmap(sheet.Width, sheet.Height))
+            {
+                sheet.DrawToBitmap(page, new Rectangle(0, 0, sheet.Width, sheet.Height));
+                inBox = BarsIn(page, barcode.Location, barcode.Width);
+                besidePrinted = BarsIn(page, beside, 150);
+            }
+        }).Run();
+
+        Assert.True(symbolWider);
+        Assert.True(inBox);
+        Assert.False(besideOnScreen);
+        Assert.False(besidePrinted);
+    }
+
     [Fact]
     public void FileNew_FilteredListAndACustomSizeInInchesLandscape_MakesASheetOfThatPaper()
     {

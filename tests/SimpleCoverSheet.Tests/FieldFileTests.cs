@@ -220,6 +220,7 @@ namespace FieldFileTesting
                     false, 5, 96, 96, ESCSOrientation.escsPortrait));
                 var barcode = new CBarcodeControl(ESCSBarcodeType.scsStaticBarcode, "Code", "HELLO-123", null, false, true);
                 barcode.Location = new Point(10, 10);
+                barcode.AutoSize = true; // the box fits the symbol; the sheet cuts what lies outside it
                 sheet.Controls.Add(barcode);
                 using (var image = new Bitmap(sheet.Width, sheet.Height))
                 {

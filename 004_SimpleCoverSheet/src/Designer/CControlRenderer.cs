@@ -1,11 +1,12 @@
 using System.Drawing;
+using System.Drawing.Drawing2D;
 using System.Windows.Forms;
 
 namespace SimpleCoverSheet.Designer
 {
     /// <summary>
-    /// Renders controls into a Graphics back to front, children included (Mono's DrawToBitmap
-    /// leaves the children out).
+    /// Renders controls into a Graphics back to front, children included and cut at their parent's
+    /// edges (Mono's DrawToBitmap leaves the children out).
     /// </summary>
     internal static class CControlRenderer
     {
@@ -39,6 +40,9 @@ namespace SimpleCoverSheet.Designer
                 control.DrawToBitmap(image, new Rectangle(0, 0, control.Width, control.Height));
                 g.DrawImage(image, at);
             }
+            // Children are cut at the control's edges, as Windows draws them.
+            GraphicsState state = g.Save();
+            g.IntersectClip(new Rectangle(at, control.Size));
             for (int i = control.Controls.Count - 1; i >= 0; i--)
             {
                 Control child = control.Controls[i];
@@ -46,6 +50,7 @@ namespace SimpleCoverSheet.Designer
                 if (shown)
                     Render(child, g, new Point(at.X + child.Left, at.Y + child.Top));
             }
+            g.Restore(state);
         }
     }
 }
