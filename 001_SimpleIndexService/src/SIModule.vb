@@ -37,8 +37,11 @@ Module SIModule
         Try
             ' Opened for write, so an account without write access gets an exception here and
             ' email stays off.
-            If My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & strOEM & "Service\Email", True) IsNot Nothing Then
-                status = CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & strOEM & "Service\Email", "Enabled", ""))
+            ' Closed after use: on Mono a key left open keeps this process's first copy of it.
+            Dim EmailKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & strOEM & "Service\Email", True)
+            If EmailKey IsNot Nothing Then
+                status = CStr(EmailKey.GetValue("Enabled", ""))
+                EmailKey.Close()
                 Select Case status
                     Case "True"
                         Return True

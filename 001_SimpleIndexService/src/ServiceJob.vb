@@ -97,7 +97,7 @@ Public Class ServiceJob
             If MyFrequencyDaily Then
                 ' Counted from the due time, not from this check, so a check a moment early
                 ' does not put the run off by a whole check.
-                MyNextRun = MyNextRun.AddTicks((Date.Now - MyNextRun).Ticks \ MyInterval.Ticks * MyInterval.Ticks + MyInterval.Ticks)
+                MyNextRun = MyNextRun.AddTicks(((Date.Now - MyNextRun).Ticks \ MyInterval.Ticks) * MyInterval.Ticks + MyInterval.Ticks)
             Else
                 MyNextRun = NextDayRun(Date.Now)
             End If

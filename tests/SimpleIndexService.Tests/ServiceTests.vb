@@ -40,6 +40,21 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub JobDueEveryMinute_RunsOnceAcrossTwoChecks()
+        Using Host As New ServiceHost
+            Dim JobPath As String = JobFile(Host, "Minute")
+            ' Due at the first check, 30 s after the start; next due a minute after StartTime, after the second check.
+            Host.AddJob(JobPath, New Dictionary(Of String, String) From {{"StartTime", Date.Now.AddSeconds(25).ToString}})
+            Host.Start()
+
+            Dim RunLog As String = Path.ChangeExtension(JobPath, ".log")
+            Assert.True(ServiceHost.WaitFor(Function() File.Exists(RunLog), 60), "the job did not run")
+            Threading.Thread.Sleep(40000)
+            Assert.Single(File.ReadAllLines(RunLog), Function(l) l.Contains(" start job="))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingJobFile_IsLoggedAndMailed()
         Using Host As New ServiceHost
             Dim JobPath As String = Path.Combine(Host.Folder, "jobs", "Gone.sic")
@@ -49,6 +64,23 @@ Public Class ServiceTests
             Assert.True(ServiceHost.WaitFor(Function() Host.MailText.Contains("Job File Is Missing: " & JobPath), 20), "no mail")
             Assert.Contains("Job File Is Missing: " & JobPath, Host.EventLogText)
             Assert.Contains("Subject: SimpleIndex Service", Host.MailText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmailDisabledWhileRunning_MailsNoMore()
+        Using Host As New ServiceHost
+            Dim JobPath As String = Path.Combine(Host.Folder, "jobs", "Gone.sic")
+            Host.AddJob(JobPath, New Dictionary(Of String, String))
+            Host.Start()
+            Assert.True(ServiceHost.WaitFor(Function() Host.MailText.Contains("Job File Is Missing (GetJobs): " & JobPath), 20), "no mail")
+
+            ' As the config app saves it; the missing file is reported again at the next check.
+            Dim Email As Dictionary(Of String, String) = Host.ReadValues("Email")
+            Email("Enabled") = "False"
+            Host.SetValues("Email", Email)
+            Dim Mailed As Integer = Host.Mails.Count
+            Assert.False(ServiceHost.WaitFor(Function() Host.Mails.Count > Mailed, 40), "mailed after email was disabled")
         End Using
     End Sub
 
