@@ -428,7 +428,6 @@ Partial Class FormMain
         '
         'StatusStripService
         '
-        Me.StatusStripService.AutoSize = False
         Me.StatusStripService.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
         Me.StatusStripService.Name = "StatusStripService"
         Me.StatusStripService.Size = New System.Drawing.Size(160, 19)

@@ -124,9 +124,8 @@ Public Class FormMain
         ServiceAccountCheck()
 
         'GetJobes
-        If GetJobs.Count <> 0 Then
-            ListViewJobFiles.Items.Clear()
-        End If
+        ListViewJobFiles.Items.Clear()
+        GetJobs()
 
     End Sub
 
