@@ -894,6 +894,7 @@ Public Class ExifCom
                     ' A JPEG or PNG source has no compression or pages to add: its one frame stays as written.
                     If myBitmap.RawFormat.Equals(ImageFormat.Tiff) Then RewriteTiff(NewFileName)
                 End Try
+                If xReso > 0 AndAlso yReso > 0 Then WriteResolution(NewFileName, xReso, yReso)
                 'Save TIFF---------------------------------------------------------------------------------------
                 _Image.Dispose()
                 If myTagsLeft Then WriteTags(NewFileName, "taglib/tiff")
@@ -936,6 +937,7 @@ Public Class ExifCom
         _Image.Dispose()
         If xReso > 0 AndAlso yReso > 0 Then _ImageTemp.SetResolution(xReso, yReso)
         _ImageTemp.Save(NewFileName, Imaging.ImageFormat.Jpeg)
+        If xReso > 0 AndAlso yReso > 0 Then WriteDensity(NewFileName, xReso, yReso)
         If myTagsLeft Then WriteTags(NewFileName, "taglib/jpeg")
         _Image = New Bitmap(_ImageTemp)
         If Not CopyProperties(_Image) Then ReadBack(NewFileName)
@@ -1044,6 +1046,10 @@ Public Class ExifCom
         Dim myFirstPage As String = Path.GetTempFileName()
         File.Copy(NewFileName, myFirstPage, True)
         Using myTiff As Tiff = Tiff.Open(NewFileName, "w"), myFirst As Tiff = Tiff.Open(myFirstPage, "r"), mySource As Tiff = Tiff.Open(_TempFile, "r")
+            ' libgdiplus's frame has no SubfileType or PageNumber: page 0 takes them from the source's first page.
+            For Each myTag As TiffTag In {TiffTag.SUBFILETYPE, TiffTag.PAGENUMBER}
+                If mySource.GetField(myTag) IsNot Nothing Then myTiff.SetField(myTag, Array.ConvertAll(mySource.GetField(myTag), Function(v) v.Value))
+            Next
             CopyPage(myFirst, myTiff, mySource.GetField(TiffTag.COMPRESSION)(0).ToInt())
             For myPage As Short = 1 To mySource.NumberOfDirectories() - 1
                 mySource.SetDirectory(myPage)
@@ -1051,6 +1057,25 @@ Public Class ExifCom
             Next
         End Using
         File.Delete(myFirstPage)
+    End Sub
+
+    '' -- libgdiplus writes no resolution into a TIFF: LibTiff.NET puts the source's on the first page, in pixels per inch \\
+    Private Shared Sub WriteResolution(ByVal NewFileName As String, ByVal xReso As Single, ByVal yReso As Single)
+        Using myTiff As Tiff = Tiff.Open(NewFileName, "r+")
+            myTiff.SetField(TiffTag.XRESOLUTION, xReso)
+            myTiff.SetField(TiffTag.YRESOLUTION, yReso)
+            myTiff.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH)
+            myTiff.RewriteDirectory()
+        End Using
+    End Sub
+
+    '' -- libgdiplus leaves the JPEG's JFIF density at 1:1 with no unit: the source's goes in, in dots per inch \\
+    Private Shared Sub WriteDensity(ByVal NewFileName As String, ByVal xReso As Single, ByVal yReso As Single)
+        Using myStream As FileStream = File.Open(NewFileName, FileMode.Open)
+            ' After SOI (2 bytes), the APP0 marker and length (4) and "JFIF", 0, version (7) come the unit and the two densities.
+            myStream.Position = 13
+            myStream.Write({1, CByte(CInt(xReso) >> 8), CByte(CInt(xReso) And &HFF), CByte(CInt(yReso) >> 8), CByte(CInt(yReso) And &HFF)}, 0, 5)
+        End Using
     End Sub
 
     '' -- One page from Source to Target: its strips as they are, or row by row into NewCompression \\

@@ -226,6 +226,27 @@ Public Class ExifComTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("jpeg-300.jpg", "saved.jpg")>
+    <InlineData("jpeg-300.jpg", "saved.tif")>
+    <InlineData("lzw-300.tif", "saved.tif")>
+    Public Sub SaveAs_KeepsTheSourceResolution(ByVal Name As String, ByVal SavedName As String)
+        Dim mySaved As String = Images.PathOf(SavedName)
+        Using myExif As New ExifCom()
+            myExif.GetImage(Images.Make(Name))
+            If SavedName.EndsWith(".jpg") Then myExif.SaveAsJpeg(mySaved) Else myExif.SaveAsTiff(mySaved)
+        End Using
+        Using myImage As Image = Image.FromFile(mySaved)
+            Assert.Equal({300.0F, 300.0F}, {myImage.HorizontalResolution, myImage.VerticalResolution})
+        End Using
+        ' Page 0 of a TIFF source keeps its page number.
+        If Name.EndsWith(".tif") Then
+            Using myTiff As Tiff = Tiff.Open(mySaved, "r")
+                Assert.Equal({0, 2}, {myTiff.GetField(TiffTag.PAGENUMBER)(0).ToInt(), myTiff.GetField(TiffTag.PAGENUMBER)(1).ToInt()})
+            End Using
+        End If
+    End Sub
+
     <Fact>
     Public Sub Dispose_WithNoImageLoaded_DoesNotThrow()
         Dim myExif As New ExifCom()

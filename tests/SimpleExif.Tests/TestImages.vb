@@ -15,11 +15,11 @@ Public Class TestImages
         Return Path.Combine(Folder, Name)
     End Function
 
-    ''' <summary>Makes the named image: jpeg-exif.jpg, jpeg-plain.jpg, lzw.tif, none.tif, packbits.tif, g4.tif.</summary>
+    ''' <summary>Makes the named image: jpeg-exif.jpg, jpeg-plain.jpg, jpeg-300.jpg, lzw.tif, lzw-300.tif, none.tif, packbits.tif, g4.tif.</summary>
     Public Function Make(ByVal Name As String) As String
         Dim myPath As String = PathOf(Name)
         Select Case Name
-            Case "jpeg-exif.jpg", "jpeg-plain.jpg"
+            Case "jpeg-exif.jpg", "jpeg-plain.jpg", "jpeg-300.jpg"
                 Using myBitmap As New Bitmap(64, 48)
                     Using g As Graphics = Graphics.FromImage(myBitmap)
                         g.Clear(Color.White)
@@ -27,6 +27,13 @@ Public Class TestImages
                     End Using
                     myBitmap.Save(myPath, Imaging.ImageFormat.Jpeg)
                 End Using
+                If Name = "jpeg-300.jpg" Then
+                    ' libgdiplus writes no density: the JFIF header gets 300 dots per inch.
+                    Using myStream As FileStream = File.Open(myPath, FileMode.Open)
+                        myStream.Position = 13
+                        myStream.Write({1, 1, 44, 1, 44}, 0, 5)
+                    End Using
+                End If
                 If Name = "jpeg-exif.jpg" Then
                     Using myFile As TagLib.File = TagLib.File.Create(myPath)
                         Dim myTag As TagLib.IFD.IFDTag = CType(myFile.GetTag(TagLib.TagTypes.TiffIFD, True), TagLib.IFD.IFDTag)
@@ -37,6 +44,8 @@ Public Class TestImages
                 End If
             Case "lzw.tif"
                 WriteTiff(myPath, Compression.LZW, 8)
+            Case "lzw-300.tif"
+                WriteTiff(myPath, Compression.LZW, 8, 300.0F)
             Case "none.tif"
                 WriteTiff(myPath, Compression.NONE, 8)
             Case "packbits.tif"
@@ -48,7 +57,7 @@ Public Class TestImages
     End Function
 
     ''' <summary>Two pages of 64 x 48: 8-bit RGB, or 1-bit min-is-white with a black bar.</summary>
-    Private Shared Sub WriteTiff(ByVal FileName As String, ByVal Kind As Compression, ByVal Bits As Integer)
+    Private Shared Sub WriteTiff(ByVal FileName As String, ByVal Kind As Compression, ByVal Bits As Integer, Optional ByVal Resolution As Single = 200.0F)
         Using myTiff As Tiff = Tiff.Open(FileName, "w")
             For myPage As Integer = 0 To 1
                 Dim mySamples As Integer = If(Bits = 1, 1, 3)
@@ -60,8 +69,8 @@ Public Class TestImages
                 myTiff.SetField(TiffTag.PLANARCONFIG, PlanarConfig.CONTIG)
                 myTiff.SetField(TiffTag.COMPRESSION, Kind)
                 myTiff.SetField(TiffTag.ROWSPERSTRIP, 48)
-                myTiff.SetField(TiffTag.XRESOLUTION, 200.0F)
-                myTiff.SetField(TiffTag.YRESOLUTION, 200.0F)
+                myTiff.SetField(TiffTag.XRESOLUTION, Resolution)
+                myTiff.SetField(TiffTag.YRESOLUTION, Resolution)
                 myTiff.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH)
                 myTiff.SetField(TiffTag.SUBFILETYPE, FileType.PAGE)
                 myTiff.SetField(TiffTag.PAGENUMBER, myPage, 2)
