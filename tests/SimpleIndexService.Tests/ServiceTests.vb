@@ -29,13 +29,13 @@ Public Class ServiceTests
             Assert.Contains(Process.GetProcessesByName("SimpleIndex"), Function(p) p.Id = Pid)
 
             Assert.True(ServiceHost.WaitFor(Function() Host.ReadValue("Daily", "JobRunPrevious") IsNot Nothing, 30), "JobRunPrevious was not written")
-            Assert.Equal("", Host.ReadValue("Daily", "JobRun"))
-            Assert.Equal("", Host.ReadValue("Daily", "JobPID"))
+            ' JobEnded writes JobRun, JobPID and the "Job Ended" entry after JobRunPrevious.
+            Assert.True(ServiceHost.WaitFor(Function() Host.ReadValue("Daily", "JobRun") = "" AndAlso Host.ReadValue("Daily", "JobPID") = "", 10), "JobRun and JobPID were not cleared")
             Dim RunLog As String = File.ReadAllText(Path.ChangeExtension(JobPath, ".log"))
             Assert.Contains("job=" & JobPath & " args=/wait:8", RunLog)
             Assert.Contains("end job=", RunLog)
             Assert.Contains("Job Started: " & JobPath, Host.EventLogText)
-            Assert.Contains("Job Ended: " & JobPath, Host.EventLogText)
+            Assert.True(ServiceHost.WaitFor(Function() Host.EventLogText.Contains("Job Ended: " & JobPath), 10), "Job Ended was not logged")
         End Using
     End Sub
 
@@ -111,7 +111,7 @@ Public Class ServiceTests
             ' Due again one minute after it started: still running, past 0 retries, so killed.
             Assert.True(ServiceHost.WaitFor(Function() Host.ReadValue("Hung", "JobRunPrevious") IsNot Nothing, 80), "the job was not killed")
             Assert.DoesNotContain(Process.GetProcessesByName("SimpleIndex"), Function(p) p.Id = Pid)
-            Assert.Equal("", Host.ReadValue("Hung", "JobPID"))
+            Assert.True(ServiceHost.WaitFor(Function() Host.ReadValue("Hung", "JobPID") = "", 10), "JobPID was not cleared")
             Assert.Contains("Job Killed After 0 Retries: " & JobPath, Host.EventLogText)
             Assert.True(ServiceHost.WaitFor(Function() Host.MailText.Contains("Job Killed After 0 Retries: " & JobPath), 10), "no mail")
         End Using
