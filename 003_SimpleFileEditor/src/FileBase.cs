@@ -107,7 +107,7 @@ namespace Simple.FileEditor
 
         public virtual bool AppendFiles(String SourceFile, String DestFile)
         {
-            return CheckSourceDest(Strings.StringArray(SourceFile), DestFile, false);
+            return CheckSourceDest(Strings.StringArray(SourceFile), DestFile, true);
         }
         public virtual bool ExportSelectedFiles(String[] SourceFiles, String DestFile, bool Overwrite, bool RemoveOriginals)
         {
