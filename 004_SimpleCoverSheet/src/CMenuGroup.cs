@@ -371,7 +371,10 @@ namespace SimpleCoverSheet
                 // Set first so a repeated Dispose never unhooks a second time. Host services and
                 // items are not released here.
                 m_bDisposed = true;
-                UntireEvents();
+                if (m_dicToolstripItems != null)
+                {
+                    UntireEvents();
+                }
             }
         }
 
