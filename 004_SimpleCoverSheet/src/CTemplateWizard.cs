@@ -131,10 +131,10 @@ namespace SimpleCoverSheet
 			}
 			catch (Exception ex)
 			{
-				// After an exception the error is reported and the result of the last completed
-				// call is returned.
+				// After an exception the error is reported and false is returned.
 				SimpleCoversheet.Controls.Utils.ExceptionProcessor.Process
 					(new ApplicationException(Localizer.Error_UnexpectedErrorOccured, ex));
+				bRes = false;
 			}
 			return bRes;
 		}
@@ -168,7 +168,7 @@ namespace SimpleCoverSheet
 		{
 			// On the last page of the current sub-wizard, its source data is committed first so
 			// the next sub-wizard sees the resulting DataSource objects.
-			if (ActivePage.IsLastPage && m_iActiveWizard < m_lstWizards.Count)
+			if (ActivePage.IsLastPage && m_iActiveWizard >= 0 && m_iActiveWizard < m_lstWizards.Count - 1)
 			{
 				//Forse it to analize DataSource objects.
 				m_lstWizards[m_iActiveWizard].SetSourceData(null);
