@@ -42,6 +42,8 @@ namespace SimpleCoverSheet
 					for (int i = 0; i < dr.Length; i++)
 						dt.ImportRow(dr[i]);
 				}
+				else
+					return;
 			}
 			else
 			{
