@@ -460,15 +460,19 @@ namespace SimpleCoverSheet
 
 
         /// <summary>
-        /// Reloads columns from the combo text on focus loss, so a table name typed by hand also
-        /// gets a preview.
+        /// Reloads columns from non-empty combo text on focus loss when the table changed or no
+        /// preview is shown, so a table name typed by hand also gets a preview.
         /// </summary>
         private void cboP9TableNames_Leave(object sender, EventArgs e)
         {
             try
             {
-                m_sTableName = this.cboTableNames.Text;
-                GetTableColumns(m_sTableName);
+                if (this.cboTableNames.Text.Length > 0
+                    && (this.cboTableNames.Text != m_sTableName || grdTableColumns.DataSource == null))
+                {
+                    m_sTableName = this.cboTableNames.Text;
+                    GetTableColumns(m_sTableName);
+                }
             }
             catch (Exception ex)
             {
