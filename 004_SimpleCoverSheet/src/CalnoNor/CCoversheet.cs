@@ -1464,10 +1464,10 @@ namespace SimpleCoverSheet
                                 // multiplier lMaxLeft + 1, and a higher Top always sorts later.
                                 // Example with lMaxLeft 300: Top 10, Left 300 gives 10 * 301 + 300
                                 // = 3310, and Top 11, Left 0 gives 3311, so all of row 10 comes
-                                // before row 11. Two fields at exactly the same Top and Left give
-                                // the same key, and SortedDictionary.Add then throws
-                                // ArgumentException.
-                                dictOrdered.Add(control.Top * (lMaxLeft + 1) + control.Left, control);
+                                // before row 11. The position is scaled by the field count and the
+                                // field's list index added, so two fields at the same Top and Left
+                                // keep distinct keys in list order.
+                                dictOrdered.Add((control.Top * (lMaxLeft + 1) + control.Left) * lstFieldControlsForSource.Count + lstFieldControlsForSource.IndexOf(control), control);
                             }
 
                             CCoversheetFieldControl currentControl = null;
@@ -1538,9 +1538,9 @@ namespace SimpleCoverSheet
                             foreach (CCoversheetFieldControl control in lstFieldControlsForSource)
                             {
                                 // Same key as in the per-page branch: Top * (lMaxLeft + 1) + Left
-                                // orders by Top, then Left. Two fields at the same position throw
-                                // on Add here as well.
-                                dictOrdered.Add(control.Top * (lMaxLeft + 1) + control.Left, control);
+                                // orders by Top, then Left, with the list index separating fields
+                                // at the same position.
+                                dictOrdered.Add((control.Top * (lMaxLeft + 1) + control.Left) * lstFieldControlsForSource.Count + lstFieldControlsForSource.IndexOf(control), control);
                             }
 
 
