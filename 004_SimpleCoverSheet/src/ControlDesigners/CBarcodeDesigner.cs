@@ -52,15 +52,19 @@ namespace SimpleCoverSheet.ControlDesigners
             this.Control.Text = strText;
             // A new barcode only survives if the wizard is confirmed; on any other result the
             // component is destroyed and no action list is registered.
+            bool bWizardDestroys = this.Control is CBarcodeControl;
             if (this.ShowBarcodeWizard(ESCSWizardMode.Init) != DialogResult.OK)
             {
-                // ShowBarcodeWizard has already destroyed the control in Init mode when the result
-                // is not OK, so this branch destroys the same component a second time.
+                // ShowBarcodeWizard has already destroyed a barcode control in Init mode when the
+                // result is not OK, so this branch only destroys a component the wizard did not.
                 IDesignerHost dsgnDesignerHost =
                     this.GetService(typeof(IDesignerHost)) as IDesignerHost;
                 if (dsgnDesignerHost != null)
                 {
-                    dsgnDesignerHost.DestroyComponent(this.Component);
+                    if (!bWizardDestroys)
+                    {
+                        dsgnDesignerHost.DestroyComponent(this.Component);
+                    }
                     return;
                 }
             }
