@@ -51,9 +51,9 @@ namespace SimpleCoverSheet.Designer.Services
                 throw new ArgumentNullException(String.Format(Localizer.Error_InputParameterCouldNotBeNull, "controlToAdd"));
             }
 
-            // This test passes the table itself as the key, so it does not detect a control that
-            // was already added; a repeat call falls through to the ContainsKey branch below.
-            if (m_htControls.Contains(m_htControls))
+            // A control already grouped under this data source cannot be added again; a control
+            // known with another or no data source falls through to the ContainsKey branch below.
+            if (Contains(controlToAdd, bindingSource))
             {
                 throw new InvalidOperationException("Control already added."); 
             }
@@ -68,8 +68,9 @@ namespace SimpleCoverSheet.Designer.Services
                 
                 lstControls = m_dicControlsGroups[bindingSource];
 
-                // Handlers are attached on every call that has a data source, so adding the same
-                // control twice attaches them twice.
+                // Handlers are detached first, so each control holds at most one of each.
+                controlToAdd.DataSourceChanging -= new EventHandler(control_DataSourceChanging);
+                controlToAdd.DataSourceChanged -= new EventHandler(control_DataSourceChanged);
                 controlToAdd.DataSourceChanging += new EventHandler(control_DataSourceChanging);
                 controlToAdd.DataSourceChanged += new EventHandler(control_DataSourceChanged);
                 
