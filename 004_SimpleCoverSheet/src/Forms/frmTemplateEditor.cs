@@ -105,7 +105,7 @@ namespace SimpleCoverSheet.Forms
                 }
             }
 
-            if (bLevel == false)
+            if (bLevel == false || tnTempParent == null)
             {
                 MessageBox.Show(Localizer.TemplateEditor_GroupError, COEMLocalizer.ApplicationCaption, MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return;
