@@ -2103,16 +2103,20 @@ namespace SimpleCoverSheet
 							// left in place.
 							if (csdCoverSheetDesigner.CoverSheet.RemoveOriginal)
 							{
+								// The dialog has confirmed the overwrite; the source itself is never deleted.
+								if (File.Exists(destinationFile) && Path.GetFullPath(destinationFile) != Path.GetFullPath(sourceFile))
+									File.Delete(destinationFile);
 								File.Move(sourceFile, destinationFile);
 							}
 							else
 							{
-								File.Copy(sourceFile, destinationFile);
+								File.Copy(sourceFile, destinationFile, true);
 							}
 						}
 					}
-					catch
+					catch (Exception ex)
 					{
+						ExceptionProcessor.Process(new ApplicationException(Localizer.Error_UnexpectedErrorOccured, ex));
 					}
 					finally
 					{
@@ -2144,8 +2148,9 @@ namespace SimpleCoverSheet
 							this.m_userBinder, destDialog.FileName);
 						cPrintPDF.Print();
 					}
-					catch
+					catch (Exception ex)
 					{
+						ExceptionProcessor.Process(new ApplicationException(Localizer.PrintError, ex));
 					}
 					finally
 					{
