@@ -204,6 +204,8 @@ namespace SimpleCoverSheet.Templates
                     parentCollection1.Insert(index1, element2);
                     parentCollection1.Insert(index2, element1);
                 }
+                element2.ConfigurationOrder = index1 + 1;
+                element1.ConfigurationOrder = index2 + 1;
             }
         }
 
