@@ -81,11 +81,16 @@ namespace SimpleCoverSheet.Templates
 
         public void ReadXml(System.Xml.XmlReader reader)
         {
+            bool isEmpty = reader.IsEmptyElement;
             reader.ReadStartElement();
+            if (isEmpty)
+            {
+                return;
+            }
 
-            // Reads children until the closing tag. An empty collection element stops the loop
-            // straight away.
-            while ((!reader.IsEmptyElement) && (reader.NodeType != System.Xml.XmlNodeType.EndElement))
+            // Reads children until the closing tag. An empty collection element has no children
+            // and no closing tag to read.
+            while (reader.NodeType != System.Xml.XmlNodeType.EndElement)
             {
                 CTemplateElement element = SimpleCoversheet.Controls.Utils.SerializeHelper.Deserialize(reader, typeof(CTemplateElement)) as CTemplateElement;
                 if (element != null)
