@@ -197,7 +197,7 @@ namespace SimpleCoverSheet.Templates
                         {
                             reader.ReadStartElement();
 
-                            while (reader.NodeType != System.Xml.XmlNodeType.EndElement)
+                            while (reader.NodeType != System.Xml.XmlNodeType.EndElement && !reader.EOF)
                             {
                                 bool bItemProcessed = false;
 
