@@ -116,6 +116,12 @@ namespace SimpleCoverSheet.Templates
 
         public void ReadXml(System.Xml.XmlReader reader)
         {
+            if (reader.IsEmptyElement)
+            {
+                reader.Read();
+                return;
+            }
+
             reader.ReadStartElement();
 
             while ((reader.NodeType != System.Xml.XmlNodeType.EndElement))
@@ -132,14 +138,14 @@ namespace SimpleCoverSheet.Templates
 
         public void WriteXml(System.Xml.XmlWriter writer)
         {
-            // Pages are assumed to be numbered 1 to Count with no gaps; any gap makes the indexer
-            // throw. Each header is written as "PageHeader" followed by its number.
-            for (int i = 1; i <= m_lstHeaders.Count; i++)
+            // Headers are written in page-number order. Each header is written as "PageHeader"
+            // followed by its number.
+            foreach (CWizardPageHeader header in m_lstHeaders.Values)
             {
                 SimpleCoversheet.Controls.Utils.SerializeHelper.Serialize(
                     writer,
-                    STR_PAGEHEADERELEMENT_BASENAME + m_lstHeaders[i].PageNumber.ToString(),
-                    m_lstHeaders[i]);
+                    STR_PAGEHEADERELEMENT_BASENAME + header.PageNumber.ToString(),
+                    header);
             }
         }
 
