@@ -526,14 +526,12 @@ namespace SimpleCoverSheet.UserMode
 					}
 
 					string GroupBy = CommandLine.Instance.GroupBy;					
-					CDbBinderHelper m_realCDbBinderHelper = new CDbBinderHelper(keyValuePair.Key, keyValuePair.Value);
 					// The first binding source that has populated fields becomes the primary one,
 					// and later sources become its children only if they also hold the GroupBy
 					// column.
 					if (firstBindingsSource)
 					{
 						keyValuePair.Key.PrimaryBindingSource = true;
-						primaryBinderHelper = m_realCDbBinderHelper;
 						keyValuePair.Key.ChildBindingSource = false;
 						keyValuePair.Key.PrimaryBinderHelper = null;
 						firstBindingsSource = false;
@@ -563,6 +561,11 @@ namespace SimpleCoverSheet.UserMode
 							keyValuePair.Key.ChildBindingSource = false;
 							keyValuePair.Key.PrimaryBinderHelper = null;
 						}
+					}
+					CDbBinderHelper m_realCDbBinderHelper = new CDbBinderHelper(keyValuePair.Key, keyValuePair.Value);
+					if (keyValuePair.Key.PrimaryBindingSource)
+					{
+						primaryBinderHelper = m_realCDbBinderHelper;
 					}
 					binders.Add(m_realCDbBinderHelper);
 				}
