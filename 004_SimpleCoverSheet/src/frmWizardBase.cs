@@ -373,6 +373,7 @@ namespace SimpleCoverSheet
                     pageNode.Previous.Value.IsLastPage = true;
                 }
 
+                LinkedListNode<CWizardPageBase> previousNode = pageNode.Previous;
                 m_lwpPages.Remove(pageNode);
 
                 // With no pages left, Next is disabled.
@@ -381,9 +382,9 @@ namespace SimpleCoverSheet
 
                 if (pageNode == m_llnCurrentPage)
                 {
-                    if (pageNode.Previous != null)
+                    if (previousNode != null)
                     {
-                        ActivatePage(pageNode.Previous);
+                        ActivatePage(previousNode);
                     }
                     else
                     {
@@ -504,7 +505,8 @@ namespace SimpleCoverSheet
         /// </summary>
         internal virtual void CreatePagesSequence(int currentPageNumber)
         {
-            this.SetPagesSequence(new[] { this.Pages[currentPageNumber + 1] });
+            if (currentPageNumber + 1 < this.Pages.Count)
+                this.SetPagesSequence(new[] { this.Pages[currentPageNumber + 1] });
         }
 
         protected virtual void OnPageActivated()
@@ -605,7 +607,7 @@ namespace SimpleCoverSheet
                     // Iteration order is applied after the other properties, through the numbering
                     // service. The value is converted via its string form, so "3" and 3 both give
                     // 3.
-                    if (sourceData.ContainsKey("IterationOrderValue"))
+                    if (sourceData.ContainsKey("IterationOrderValue") && m_svcIterationNumberingService != null)
                     {
                         // set the iteration order using the helper service
                         int iterationValue = Convert.ToInt32(sourceData["IterationOrderValue"].ToString());
