@@ -83,7 +83,7 @@ namespace Simple.FileEditor.Client
 				{//B&W
 					if (BWCompression == CompressionType.JBIG2Compression)
 					{
-						e.Compression = new PdfCodecCompression(PdfCompressionType.Jpeg2000);
+						e.Compression = new PdfCodecCompression(PdfCompressionType.Jbig2);
 					}
 					else
 					{
@@ -486,10 +486,10 @@ namespace Simple.FileEditor.Client
 							break;
 						StatusMessage = "Exporting " + file;
 						FileBeingProcessed = file;
-						AppendFiles(file, tempFile);
+						bool appended = AppendFiles(file, tempFile);
 						// Originals are deleted as soon as each one is appended, so a cancel or a
 						// failure part way leaves the earlier ones already removed.
-						if (RemoveOriginals)
+						if (RemoveOriginals && appended)
 							File.Delete(file);
 
 						CurrentProgress++;
@@ -597,7 +597,7 @@ namespace Simple.FileEditor.Client
 					// For a single-page destination every pair is written on its own. For a
 					// multipage one, consecutive pairs of the same file are grouped; the same file
 					// later in the list starts a new group.
-					if ((curFile != ffpair.FileName) || (!FileTypes.IsMultiPage(DestFile)))
+					if ((curFile != ffpair.FileName) || (!FileTypes.IsMultiPage(DestFile) && (ndx > 0)))
 					{
 						SavePagesAs(curFile, tmpfiles[tmpfiles.Length - 1], pgAry);
 						pgAry = new int[] { ffpair.Frame };
@@ -1311,13 +1311,22 @@ namespace Simple.FileEditor.Client
 					}
 					else
 					{
+						var pageTmp = Files.TempFileExt(FileTypes.GetFileExtension(DestFile), "Northbeam Labs");
+						bool firstPage = true;
 						foreach (int pg in PageNumbers)
 						{
-							// PageNumbers are zero-based but SaveImageAs takes one-based pages, so
-							// each call writes DestFile again and the last page listed is the one
-							// that remains.
-							SaveImageAs(SourceFile, DestFile, pg + 1);
+							// PageNumbers are zero-based but SaveImageAs takes one-based pages. For a
+							// multipage destination each page after the first is appended to DestFile.
+							if (firstPage || !FileTypes.IsMultiPage(dsttype))
+								SaveImageAs(SourceFile, DestFile, pg + 1);
+							else
+							{
+								SaveImageAs(SourceFile, pageTmp, pg + 1);
+								AppendFiles(pageTmp, DestFile);
+							}
+							firstPage = false;
 						}
+						File.Delete(pageTmp);
 					}
 					ret = true;
 				}

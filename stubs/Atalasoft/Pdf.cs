@@ -14,7 +14,7 @@ using PS = PdfSharp.Pdf;
 
 namespace Atalasoft.Imaging.Codec.Pdf
 {
-    public enum PdfCompressionType { Default, Jpeg2000, Flate, RunLength }
+    public enum PdfCompressionType { Default, Jpeg2000, Flate, RunLength, Jbig2 }
 
     public class PdfCodecCompression : CodecCompression
     {

@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Linq;
 using Atalasoft.Licensing;
@@ -213,17 +214,20 @@ namespace SimpleFileEditorClient.Tests
         }
 
         [Theory]
-        [InlineData("tif")]
-        [InlineData("pdf")]
-        public void SavePagesAs_KeepsTheChosenPagesInOrder(string type)
+        [InlineData("tif", "tif")]
+        [InlineData("pdf", "pdf")]
+        [InlineData("tif", "pdf")]
+        public void SavePagesAs_KeepsTheChosenPagesInOrder(string type, string destType)
         {
             string src = type == "tif" ? f.Tiff("a.tif", 3) : f.Pdf("a.pdf", 3);
-            string dest = f.P("out." + type);
+            string dest = f.P("out." + destType);
 
             Assert.True(fc.SavePagesAs(src, dest, new[] { 2, 0 }), fc.StatusMessage);
 
-            if (type == "tif")
+            if (destType == "tif")
                 Assert.Equal(new[] { 3, 1 }.Select(TestFiles.PageWidth), TestFiles.TiffPages(dest).Select(p => p.Width));
+            else if (type == "tif")  // each 100 dpi page becomes a PDF page of its width in points
+                Assert.Equal(new[] { 3, 1 }.Select(n => Math.Round(TestFiles.PageWidth(n) * 0.72, 2)), new[] { 0, 1 }.Select(i => Math.Round(TestFiles.PdfPageWidth(dest, i), 2)));
             else
                 Assert.Equal(new[] { 3, 1 }.Select(TestFiles.PdfWidth), new[] { 0, 1 }.Select(i => TestFiles.PdfPageWidth(dest, i)));
         }
