@@ -139,6 +139,9 @@ namespace Simple.FileEditor.Client {
           thisRes = this.Resolution;
         }
       }
+      foreach (ExtractedImageInfo info in theseImgs) {
+        info.Image.Dispose();
+      }
 
       // ResolutionDetected is true only when the page has extracted images, whether or not the 96
       // fallback applied.
