@@ -271,7 +271,7 @@ namespace Simple.FileEditor.Server
             int destBit = 0x80;
             int height = destination.Height;
             int width = destination.Width;
-            // Each pixel sums the three bytes at offsets 1 to 3 of its 4-byte pixel, giving 0 to
+            // Each pixel sums the three bytes at offsets 0 to 2 of its 4-byte pixel, giving 0 to
             // 765. Totals above 500 set the bit.
             int cutoff = 500;
 
@@ -285,7 +285,7 @@ namespace Simple.FileEditor.Server
                 destByte = 0;
                 for (xx = 0; xx < width; xx++)
                 {
-                    pixelTotal = sourcePixels[srcPos + 1] + sourcePixels[srcPos + 2] + sourcePixels[srcPos + 3];
+                    pixelTotal = sourcePixels[srcPos] + sourcePixels[srcPos + 1] + sourcePixels[srcPos + 2];
                     if (pixelTotal > cutoff)
                     {
                         destByte += (byte)destBit;
