@@ -72,6 +72,10 @@ namespace Simple.Transfer
                 {
                     // Also inside the try, so a malformed URL ends up in ErrorMessage.
                     adrUri = new Uri(newURL.ToString());
+                    if (!String.IsNullOrEmpty(UserID))
+                    {
+                        webClient.Credentials = new NetworkCredential(UserID, Password);
+                    }
                     byReply = webClient.UploadFile(adrUri, "POST", LocalFilePath);
 
                     // The reply is decoded as UTF-8 whatever encoding the server declares.

@@ -18,8 +18,10 @@ public class TransferHTTPTests
         return port;
     }
 
-    [Fact]
-    public void Upload_PostsFileAndParameters_AndKeepsReply()
+    [Theory]
+    [InlineData(false)]
+    [InlineData(true)]   // the server asks for Basic authentication
+    public void Upload_PostsFileAndParameters_AndKeepsReply(bool auth)
     {
         string file = Path.GetTempFileName();
         File.WriteAllText(file, "payload-1234");
@@ -27,12 +29,14 @@ public class TransferHTTPTests
         using (var listener = new HttpListener())
         {
             listener.Prefixes.Add($"http://127.0.0.1:{port}/");
+            if (auth) listener.AuthenticationSchemes = AuthenticationSchemes.Basic;
             listener.Start();
-            string body = null, query = null, method = null;
+            string body = null, query = null, method = null, user = null;
             var server = Task.Run(() =>
             {
                 var ctx = listener.GetContext();
                 method = ctx.Request.HttpMethod;
+                user = ctx.User?.Identity.Name;
                 query = ctx.Request.Url.Query;
                 using (var r = new StreamReader(ctx.Request.InputStream)) body = r.ReadToEnd();
                 byte[] reply = Encoding.UTF8.GetBytes("stored");
@@ -41,12 +45,14 @@ public class TransferHTTPTests
             });
 
             var http = new TransferHTTP { LocalFilePath = file, ConnectURL = $"http://127.0.0.1:{port}/", UploadURL = "up" };
+            if (auth) { http.UserID = "scanner"; http.Password = "s3cret"; }
             string[] p = { "id = 7", "name=doc", "ignored" };
             http.SetParams(ref p);
 
             Assert.True(http.Upload(), http.ErrorMessage);
             server.Wait(5000);
             Assert.Equal("POST", method);
+            Assert.Equal(auth ? "scanner" : null, user);
             Assert.Equal("?id=7&name=doc", query);
             Assert.Contains("payload-1234", body);
             Assert.Equal("stored", http.ServerResponse);
