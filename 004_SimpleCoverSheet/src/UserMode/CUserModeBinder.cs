@@ -562,12 +562,12 @@ namespace SimpleCoverSheet.UserMode
 							keyValuePair.Key.PrimaryBinderHelper = null;
 						}
 					}
-					CDbBinderHelper m_realCDbBinderHelper = new CDbBinderHelper(keyValuePair.Key, keyValuePair.Value);
+					CDbBinderHelper binderHelper = new CDbBinderHelper(keyValuePair.Key, keyValuePair.Value);
 					if (keyValuePair.Key.PrimaryBindingSource)
 					{
-						primaryBinderHelper = m_realCDbBinderHelper;
+						primaryBinderHelper = binderHelper;
 					}
-					binders.Add(m_realCDbBinderHelper);
+					binders.Add(binderHelper);
 				}
 			}
 
