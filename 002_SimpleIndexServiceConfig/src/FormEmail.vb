@@ -58,20 +58,29 @@ Public Class FormEmail
         End If
     End Sub
 
+    Private Sub FormEmail_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
+        If RegKey IsNot Nothing Then
+            RegKey.Close()
+            RegKey = Nothing
+        End If
+    End Sub
+
     Private Function CheckEmailSettings() As Boolean
         Me.Cursor = Cursors.WaitCursor
         Try
-            Dim SendMail As New MailMessage
-            SendMail.From = New MailAddress(TextFrom.Text.Trim)
-            SendMail.To.Add(TextTo.Text.Trim)
-            SendMail.Subject = TextSubject.Text.Trim
-            SendMail.Body = TextSubject.Text.Trim
-            Dim smtp As New SmtpClient(TextServer.Text, CInt(TextPort.Text.Trim))
-            smtp.EnableSsl = CheckBoxSSL.Checked
-            If TextUserName.Text.Trim.Length > 0 Or TextPassword.Text.Trim.Length > 0 Then
-                smtp.Credentials = New System.Net.NetworkCredential(TextUserName.Text, TextPassword.Text)
-            End If
-            smtp.Send(SendMail)
+            Using SendMail As New MailMessage
+                SendMail.From = New MailAddress(TextFrom.Text.Trim)
+                SendMail.To.Add(TextTo.Text.Trim)
+                SendMail.Subject = TextSubject.Text.Trim
+                SendMail.Body = TextSubject.Text.Trim
+                Using smtp As New SmtpClient(TextServer.Text, CInt(TextPort.Text.Trim))
+                    smtp.EnableSsl = CheckBoxSSL.Checked
+                    If TextUserName.Text.Trim.Length > 0 Or TextPassword.Text.Trim.Length > 0 Then
+                        smtp.Credentials = New System.Net.NetworkCredential(TextUserName.Text, TextPassword.Text)
+                    End If
+                    smtp.Send(SendMail)
+                End Using
+            End Using
             Me.Cursor = Cursors.Default
             If MessageBox.Show("Test Message Has Been Sent Successfully To: " & TextTo.Text.Trim & vbNewLine & "Please Click " & Chr(34) & "OK" & Chr(34) & " To Enable Service Email Or " & Chr(34) & "Cancel" & Chr(34) & " To Discard Any Changes.", Me.Text, MessageBoxButtons.OKCancel, MessageBoxIcon.Information) = Windows.Forms.DialogResult.Cancel Then
                 Return False
@@ -123,7 +132,7 @@ Public Class FormEmail
         RegSubject = TextSubject.Text
         RegEnabled = "True"
         Try
-            My.Computer.Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\SimpleIndexService\Email")
+            My.Computer.Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\SimpleIndexService\Email").Close()
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\SimpleIndexService\Email", "Server", RegServer)
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\SimpleIndexService\Email", "Port", RegPort)
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\SimpleIndexService\Email", "UseSSL", RegUseSSL)
