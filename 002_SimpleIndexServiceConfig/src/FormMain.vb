@@ -97,7 +97,7 @@ Public Class FormMain
         End With
         If ofdJobFile.ShowDialog = DialogResult.OK Then
             ' JobAlreadyExists returns False when a listed job has the same file name, with the
-            ' folder ignored, and True when none does.
+            ' folder, extension and case ignored, and True when none does.
             If JobAlreadyExists(ofdJobFile.FileName) = False Then
                 MessageBox.Show("Job File: " & Path.GetFileName(ofdJobFile.FileName) & " Already Installed.", strOEM, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
@@ -219,9 +219,9 @@ Public Class FormMain
 
         ' Only the value names (job names) are used for the list. Each row's path comes from that
         ' job's own Path value.
-        If My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True) IsNot Nothing Then
+        RegKey = My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True)
+        If RegKey IsNot Nothing Then
             Try
-                RegKey = My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True)
 
                 For Each ValueNames In RegKey.GetValueNames()
                     arrList.Add(ValueNames)
@@ -240,6 +240,8 @@ Public Class FormMain
                 MessageBox.Show("Error: " & RegistryException.Message.ToString, strOEM & " Service", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ' On a registry error, the names read so far are returned.
                 Return arrList
+            Finally
+                RegKey.Close()
             End Try
         End If
 
@@ -544,7 +546,7 @@ Public Class FormMain
             Return JobStatus.Unknown.ToString
 
         Catch ex As Exception
-            Return CStr(3)
+            Return JobStatus.Unknown.ToString
         End Try
 
     End Function
@@ -651,7 +653,7 @@ Public Class FormMain
     'Check If Job Already Exists
     Private Function JobAlreadyExists(ByVal FileName As String) As Boolean
         For JobItem As Integer = 0 To ListViewJobFiles.Items.Count - 1
-            If Path.GetFileName(FileName).ToString = Path.GetFileName(ListViewJobFiles.Items.Item(JobItem).SubItems(1).Text.Trim) Then
+            If String.Equals(Path.GetFileNameWithoutExtension(FileName), Path.GetFileNameWithoutExtension(ListViewJobFiles.Items.Item(JobItem).SubItems(1).Text.Trim), StringComparison.OrdinalIgnoreCase) Then
                 Return False
             End If
         Next
@@ -731,9 +733,9 @@ Public Class FormMain
         Dim RegKey As RegistryKey
         Dim ValueNames As String, valueNameCount As Integer
 
-        If My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True) IsNot Nothing Then
+        RegKey = My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True)
+        If RegKey IsNot Nothing Then
             Try
-                RegKey = My.Computer.Registry.LocalMachine.OpenSubKey(strJobSubKey, True)
 
                 For Each ValueNames In RegKey.GetValueNames()
                     arrListValues.Add(RegKey.GetValue(ValueNames))
@@ -758,6 +760,8 @@ Public Class FormMain
 
             Catch ex As Exception
 
+            Finally
+                RegKey.Close()
             End Try
         End If
 
@@ -789,14 +793,14 @@ Public Class FormMain
         'Enable Job Settings Options
         ButtonsSettingsEnable()
 
-        'Update The Frequency Display
-        UpdateFrequencyDisplay()
-
         'Get Job Settings
         If GetJobSettings(ListViewJobFiles.SelectedItems.Item(0).SubItems(1).Text.Trim) = False Then
             MessageBox.Show("Error Reading Job File Settings: " & ListViewJobFiles.SelectedItems.Item(0).SubItems(1).Text.Trim, strOEM & " Service", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End If
+
+        'Update The Frequency Display
+        UpdateFrequencyDisplay()
 
     End Sub
 

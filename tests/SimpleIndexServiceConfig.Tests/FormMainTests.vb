@@ -98,9 +98,11 @@ Public Class FormMainTests
         Host.SeedInstalled()
         Dim JobPath As String = Path.Combine(Host.State, "add", "Daily.sic")
         Dim SameName As String = Path.Combine(Host.State, "add", "other", "Daily.sic")
+        Dim OtherExtension As String = Path.Combine(Host.State, "add", "other", "daily.xml")
         Directory.CreateDirectory(Path.GetDirectoryName(SameName))
         File.WriteAllText(JobPath, "job")
         File.WriteAllText(SameName, "job")
+        File.WriteAllText(OtherExtension, "job")
 
         Using Answers As New DialogAnswers, Form As FormMain = ConfigHost.NewForm()
             Answers.FileNames.Enqueue(JobPath)
@@ -116,6 +118,13 @@ Public Class FormMainTests
             Form.cmdAddJobFile.PerformClick()
             Assert.Equal({"Job File: Daily.sic Already Installed."}, Answers.Messages)
             Assert.Equal(JobPath, ConfigHost.Value("\Jobs", "Daily"))
+            Assert.Equal(1, Form.ListViewJobFiles.Items.Count)
+
+            ' Another extension or case still names the registry key SimpleIndexService\Daily.
+            Answers.FileNames.Enqueue(OtherExtension)
+            Form.cmdAddJobFile.PerformClick()
+            Assert.Equal("Job File: daily.xml Already Installed.", Answers.Messages.Last)
+            Assert.Equal(JobPath, ConfigHost.Value("\Daily", "Path"))
             Assert.Equal(1, Form.ListViewJobFiles.Items.Count)
 
             ' A file gone between choosing and adding cannot be read.
@@ -149,10 +158,14 @@ Public Class FormMainTests
     Public Sub EditSchedule_SavesTheJob_AndReadsItBack()
         Host.SeedInstalled()
         Host.SeedJob("weekly")
+        Host.SeedJob("every5")
+        Host.SeedJob("every10")
+        Host.Seed("\every5", "FrequencyDaily", "True")
+        Host.Seed("\every10", "FrequencyDaily", "True", "FrequencyValue", "10")
         Dim Start As New Date(2030, 3, 4, 6, 30, 0)
         Using Answers As New DialogAnswers, Form As FormMain = ConfigHost.NewForm()
             ConfigHost.Heartbeat(Form)
-            Dim Row As ListViewItem = Form.ListViewJobFiles.Items(0)
+            Dim Row As ListViewItem = Form.ListViewJobFiles.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(1).Text.EndsWith("weekly.sic"))
             Row.Selected = True
             Form.chbDaily.Checked = False
             Form.ddlFrequency.Text = "Weekly"
@@ -175,6 +188,12 @@ Public Class FormMainTests
             Assert.Equal("/batch", Form.txtCmdArguments.Text)
             Assert.Equal("3", Form.ddlRetries.Text)
             Assert.Equal("Run Weekly on Monday", Form.lblFrequencyDisplay.Text)
+
+            ' A daily job after another that differs only in its value shows its own interval.
+            For Each Name As String In {"every5", "every10"}
+                Form.ListViewJobFiles.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(1).Text.EndsWith(Name & ".sic")).Selected = True
+            Next
+            Assert.Equal("Run Daily Every 10 Minutes", Form.lblFrequencyDisplay.Text)
             Assert.Empty(Answers.Messages)
         End Using
     End Sub
