@@ -386,5 +386,29 @@ namespace FieldFileTesting
             Assert.Equal(new[] { "Could not open the file \"" + path + "\"." }, prog.Messages);
             Assert.True(empty);
         }
+
+        [Serializable]
+        public class Note
+        {
+            public static bool Built;
+            public string Text = "milk, bread";
+            [System.Runtime.Serialization.OnDeserialized]
+            void Done(System.Runtime.Serialization.StreamingContext context) { Built = true; }
+        }
+
+        [Fact]
+        public void Open_ABinaryFileOfAnotherObject_IsRefusedBeforeTheObjectIsBuilt()
+        {
+            string path = Path.Combine(TestHost.NewTempFolder("ff-"), "notes.bin");
+            using (FileStream file = File.Create(path))
+                new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(file, new Note());
+            Note.Built = false;
+            var prog = new Prog();
+            prog.Step(f => TestHost.Call(f, "LoadCoversheet", path));
+            prog.Start();
+
+            Assert.Equal(new[] { "Could not open the file \"" + path + "\"." }, prog.Messages);
+            Assert.False(Note.Built);
+        }
     }
 }

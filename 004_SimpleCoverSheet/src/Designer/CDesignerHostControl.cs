@@ -314,6 +314,7 @@ namespace SimpleCoverSheet.Designer
                 using (FileStream fs = new FileStream(fileName, FileMode.Open, FileAccess.Read))
                 {
                     BinaryFormatter bf = new BinaryFormatter();
+                    bf.Binder = new CCoversheetBinder();
                     object tmp = bf.Deserialize(fs);
                     SetCoversheetData((CCoversheet)tmp);
                     blnValidCoversheet = true;
@@ -325,6 +326,23 @@ namespace SimpleCoverSheet.Designer
                     new ApplicationException(string.Format(Localizer.Error_CouldNotOpenFile, fileName), ex));
             }
             return blnValidCoversheet;
+        }
+
+        /// <summary>
+        /// Lets a binary coversheet file name only the types that a saved sheet holds: this
+        /// program's own, enums and other value types, fonts and images. Any other type stops the
+        /// load before an object of it is built.
+        /// </summary>
+        private sealed class CCoversheetBinder : System.Runtime.Serialization.SerializationBinder
+        {
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                Type type = Type.GetType(typeName + ", " + assemblyName);
+                if (type != null && (type.IsValueType || type.Assembly == typeof(CCoversheet).Assembly
+                    || type == typeof(Font) || typeof(Image).IsAssignableFrom(type)))
+                    return type;
+                throw new System.Runtime.Serialization.SerializationException("A coversheet file does not hold the type " + typeName + ".");
+            }
         }
 
         /// <summary>
