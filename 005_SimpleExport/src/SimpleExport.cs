@@ -261,7 +261,11 @@ namespace Simple.Export
                     i++;
                     _outputFile = _outputDirectory + "\\" + _outputFileName + "-" + String.Format("{0:0000}", i) + _outputFileExt;
                 }
-                Transform(_dataSet, _outputFile);
+                if (!Transform(_dataSet, _outputFile))
+                {
+                    errorMessage = "Error transforming Output File";
+                    return;
+                }
             }
             else
             {
@@ -271,7 +275,11 @@ namespace Simple.Export
                 }
 
                 WriteProcessingLog("Appending To Existing Output File: " + _outputFile, "");
-                Transform(_dataSet, _outputFile);
+                if (!Transform(_dataSet, _outputFile))
+                {
+                    errorMessage = "Error transforming Output File";
+                    return;
+                }
             }
 
             WriteProcessingLog("Job Completed", "");
@@ -1275,7 +1283,7 @@ namespace Simple.Export
             return bResult;
         }
 
-        private void FileTransform(DataSet DataSetIn, string outputFile)
+        private bool FileTransform(DataSet DataSetIn, string outputFile)
         {
             try
             {
@@ -1328,7 +1336,9 @@ namespace Simple.Export
             catch (Exception ex)
             {
                 WriteProcessingLog("Failed Transforming File", ex.Message);
+                return false;
             }
+            return true;
         }
 
         private void FileBackup(string SourceFile)
@@ -1712,9 +1722,10 @@ namespace Simple.Export
             return tmp;
         }
 
-        private void Transform(DataSet myDataSet, string outputFile)
+        private bool Transform(DataSet myDataSet, string outputFile)
         {
             string strOutputFile = outputFile;
+            bool bResult = true;
 
             if (mSeparateOutput)
             {
@@ -1740,19 +1751,22 @@ namespace Simple.Export
 
                         outputFile = Path.GetDirectoryName(strOutputFile) + strTarget;
                         Directory.CreateDirectory(Path.GetDirectoryName(outputFile));
-                        FileTransform(myDataSet, outputFile);
+                        if (!FileTransform(myDataSet, outputFile))
+                            bResult = false;
                     }
                 }
                 catch (Exception ex)
                 {
                     ShowErrorMessage("Failed Transforming Separate Output. " + ex.Message);
                     WriteProcessingLog("Failed Transforming Separate Output", ex.Message);
+                    bResult = false;
                 }
             }
             else
             {
-                FileTransform(myDataSet, outputFile);
+                bResult = FileTransform(myDataSet, outputFile);
             }
+            return bResult;
         }
 
         private static bool IsInsideFolder(string baseFolder, string fullPath)

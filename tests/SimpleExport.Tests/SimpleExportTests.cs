@@ -239,6 +239,7 @@ public class SimpleExportTests
     [InlineData("field count", "One of the fields has an error, check processing log file for more details")]
     [InlineData("missing image", "Error loading IMAGES")]
     [InlineData("all skipped", "Image Folders Are Empty. Job Cancelled.")]
+    [InlineData("bad stylesheet", "Error transforming Output File")]
     public void RunJob_StopsOnAFaultyJob(string fault, string message)
     {
         var job = new JobFolder();
@@ -251,11 +252,13 @@ public class SimpleExportTests
             case "field count": job.WriteIndex(JobFolder.LineA, "\"002\",\"Jones\",\"\\sub\\b.tif\""); break;
             case "missing image": job.WriteIndex(JobFolder.LineA, missingImage); break;
             case "all skipped": job.WriteIndex(missingImage); export.UserMissingSourceImage = true; break;
+            case "bad stylesheet": File.WriteAllText(job.XmlXsl, "Not a stylesheet"); export.mRemoveProcessedIndexFiles = true; break;
         }
 
         export.RunJob();
 
         Assert.Equal(message, export.ErrorMessage);
         Assert.False(File.Exists(output));
+        Assert.Equal(fault != "missing index", File.Exists(job.Index));
     }
 }
