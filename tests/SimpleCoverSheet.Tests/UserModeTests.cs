@@ -314,6 +314,29 @@ namespace UserModeTesting
         }
 
         [Fact]
+        public void SavePdf_IntoAMissingFolder_ShowsThePrintError_AndTheExporterWritesWhenAskedAgain()
+        {
+            var file = new SheetFile();
+            string missing = System.IO.Path.Combine(file.Folder, "missing", "out.pdf"), pdf = System.IO.Path.Combine(file.Folder, "out.pdf");
+            string[] args = { file.Path, "/pdf:" + missing, "/hide", "/field:ACME" };
+            var run = new Run();
+            run.Go(() =>
+            {
+                License.IsFreeware = false;
+                CommandLine.Instance = CommandLine.Parse(args);
+                MainForm form = new MainForm(CommandLine.Instance.ConfigName);
+                form.PrintPDF();
+                var export = new CPrintPDF(form.UserBinder, pdf);
+                export.Print();
+                File.Delete(pdf);
+                export.Print();
+            });
+
+            Assert.Equal(new[] { "Error while printing." }, run.Messages);
+            Assert.Equal(3, Pdf.Pages(pdf));
+        }
+
+        [Fact]
         public void CommandLine_Freeware_IgnoresThePrintSwitchesAndOpensTheSheet()
         {
             var file = new SheetFile();

@@ -99,14 +99,11 @@ namespace SimpleCoverSheet.UserMode
             }
             catch
             {
-                
+                throw; //Let the main form catch this exception
             }
             finally                
             {
                 SavingInBackground = false;                
-                // The binder reference is dropped here, so a later Print on this instance has no
-                // binder.
-                binder = null;
             }
         }
 
