@@ -35,9 +35,10 @@ namespace Simple.FileEditor.Server
             // This starting value is always overwritten by the directory count below.
             int retval = 1;
             Tiff source = Tiff.Open(SourceFile, "r");
+            if (source == null) { throw new Exception("Cannot open source file: " + SourceFile); };
             // Each TIFF directory is one page, so a three-page file returns 3.
-            retval = source.NumberOfDirectories();
-            source.Dispose();
+            using (source)
+                retval = source.NumberOfDirectories();
 
             return retval;
         }

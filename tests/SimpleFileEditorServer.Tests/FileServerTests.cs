@@ -18,9 +18,11 @@ public class FileServerTests : IDisposable
     public void Dispose() { img.Dispose(); }
 
     [Fact]
-    public void GetPageCount_CountsTiffDirectories()
+    public void GetPageCount_CountsTiffDirectories_AndRefusesAFileItCannotOpen()
     {
         Assert.Equal(3, fs.GetPageCount(img.Tiff("three.tif", true, false, true)));
+        Assert.Equal("Cannot open source file: " + img.P("missing.tif"),
+            Assert.Throws<Exception>(() => fs.GetPageCount(img.P("missing.tif"))).Message);
     }
 
     [Theory]
