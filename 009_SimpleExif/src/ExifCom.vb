@@ -894,6 +894,7 @@ Public Class ExifCom
                     ' A JPEG or PNG source has no compression or pages to add: its one frame stays as written.
                     If myBitmap.RawFormat.Equals(ImageFormat.Tiff) Then RewriteTiff(NewFileName)
                 End Try
+                myBitmap.Dispose()
                 If xReso > 0 AndAlso yReso > 0 Then WriteResolution(NewFileName, xReso, yReso)
                 'Save TIFF---------------------------------------------------------------------------------------
                 _Image.Dispose()
