@@ -61,10 +61,11 @@ namespace Simple.FileEditor.Client {
   /// </summary>
   public class AdvancedPdfDecoder : MultiFramedImageDecoder {
     PdfDecoder decoder;
+    int resolution;
 
     public int Resolution {
-      get { return decoder.Resolution; }
-      set { decoder.Resolution = value; }
+      get { return resolution; }
+      set { resolution = value; decoder.Resolution = value; }
     }
 
     public AdvancedPdfDecoder()
@@ -154,8 +155,7 @@ namespace Simple.FileEditor.Client {
       } catch {
       }
 
-      // Writes to the shared decoder, so the chosen value stays as Resolution for later reads
-      // until changed.
+      // Writes to the shared decoder only; Resolution keeps the configured value for later pages.
       decoder.Resolution = eargs.Resolution;
       return decoder.Read(stream, frame, null);
     }

@@ -89,6 +89,19 @@ namespace SimpleFileEditorClient.Tests
         }
 
         [Fact]
+        public void PdfDecoder_AResolutionChosenForOnePage_LeavesTheSetOneForTheNext()
+        {
+            var pdfd = new AdvancedPdfDecoder { Resolution = 100 };
+            pdfd.PreRaster += (s, e) => { if (e.PdfWidth == TestFiles.PdfWidth(1)) e.Resolution = 50; };
+
+            using (var stream = File.OpenRead(f.Pdf("a.pdf", 2)))
+            {
+                Assert.Equal(50, pdfd.Read(stream, 0, null).Resolution.X);
+                Assert.Equal(100, pdfd.Read(stream, 1, null).Resolution.X);
+            }
+        }
+
+        [Fact]
         public void ConvertFiles_ToASinglePageType_WritesTheImageBesideTheOriginal()
         {
             string png = f.Image("a.png");
